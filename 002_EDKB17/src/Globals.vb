@@ -1,6 +1,5 @@
 Imports ICSharpCode.SharpZipLib
 Imports EDKB17.edokadb
-Imports System.IO.FileAccess
 Imports System.IO
 
 Module Globals

@@ -65,6 +65,8 @@ Public Class ClsParameters
         Try
             EDOKA_Connection = My.Settings.EDOKA_Connection
             Journale_Connection = My.Settings.Journale_Connectoin
+            sConnectionString_edoka = EDOKA_Connection
+            conn_edoka.sConnectionString = EDOKA_Connection
             Temp_Folder = My.Settings.Temp_Folder
             ' Converts seconds to milliseconds, so 2.5 gives 2500. A value beyond Int32.MaxValue
             ' milliseconds makes CInt overflow, which also returns False.

@@ -14,7 +14,7 @@ Public Class clsVerarbeitung
     Dim InputFilename As String
     Dim OutputFilename As String
     Dim RetFilename As String
-    Dim objCrc32 As New ICSharpCode.SharpZipLib.Checksums.Crc32()
+    Dim objCrc32 As New ICSharpCode.SharpZipLib.Checksum.Crc32()
     Dim strmZipOutputStream As ICSharpCode.SharpZipLib.Zip.ZipOutputStream
     Dim Cold_Parameter_Datei As String
     Dim ZIP_Filename As String
