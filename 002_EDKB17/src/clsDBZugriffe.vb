@@ -254,7 +254,7 @@ Public Class clsDBZugriffe
             ' Create a FileStream, pass it to the oBinaryWriter object
             Dim fStream As New System.IO.FileStream(dokumenttemp, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
             ' Write byte array into the file with help of oBinaryWriter
-            fStream.Write(aoBytes, 0, iUpperBound)
+            fStream.Write(aoBytes, 0, iUpperBound + 1)
             fStream.Close()
         Catch e As Exception
             Return False
@@ -287,7 +287,7 @@ Public Class clsDBZugriffe
         ' hier wird das File nach array byte sconvertiert
         Dim aoBytes As Byte()
         Dim oFStream As New System.IO.FileStream(Filename, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
-        ReDim aoBytes(oFStream.Length)
+        ReDim aoBytes(oFStream.Length - 1)
         oFStream.Read(aoBytes, 0, oFStream.Length)
         oFStream.Close()
 
@@ -408,7 +408,7 @@ Public Class clsDBZugriffe
         ' hier wird das File nach array byte sconvertiert
         Dim aoBytes As Byte()
         Dim oFStream As New System.IO.FileStream(Filename, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
-        ReDim aoBytes(oFStream.Length)
+        ReDim aoBytes(oFStream.Length - 1)
         oFStream.Read(aoBytes, 0, oFStream.Length)
         oFStream.Close()
 

@@ -41,6 +41,7 @@ Public Class clsVerarbeitung
                 If Files_for_ZipFile.Count > 0 Then
                     Add_Files_To_Zip(Files_for_ZipFile)                         'alle Dateien einpacken
                     IO.File.Move(ZIP_Filename, params.ZipFolder & "\" & IO.Path.GetFileName(ZIP_Filename))
+                    Files_for_ZipFile.Clear()
                 End If
                 If FileNumber > 0 Then
                     ' Lines are written to a ".123" file and renamed to the ".txt" name only here,
@@ -51,7 +52,14 @@ Public Class clsVerarbeitung
                         dbzugriff.Set_Status_Erfolgreich(DossierNr)                       'Status setzen
                     End If
                 End If
-                If DossierNr <> 0 Then
+                If My.Settings.DemoMode = "True" Then
+                    If FileNumber > 0 Then
+                        Create_Demo_Cold_ZipFile()
+                        Rename(ColdParameter_Filename, params.ZipFolder & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".ret")
+                        Rename(IO.Path.GetDirectoryName(ColdParameter_Filename) & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".zip", params.ZipFolder & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".zip")
+                    End If
+                End If
+                If DossierNr <> 0 And FileNumber > 0 Then
                     dbzugriff.Set_Status_Dokumente_angefordert(DossierNr)           'Status setzen
                 End If
                 DossierNr = CInt(Dosrow("elektr_dossiernr"))
@@ -60,23 +68,10 @@ Public Class clsVerarbeitung
                     dbzugriff.Set_Status_In_Bearbeitung(DossierNr)                    'Status
                 End If
                 ZIP_Filename = params.Temp_Folder & "\" & Dosrow("elektr_dossiernr").ToString & "_" & Now.ToString("yyyyMMddhhmmss") & ".zip"
-                If FileNumber > 0 Then
-                    ' Drops the last four characters, e.g. "4711_C_<timestamp>.txt" becomes
-                    ' "4711_C_<timestamp>".
-                    Rename(ColdParameter_Filename, Left(ColdParameter_Filename, Len(ColdParameter_Filename) - 4))
-                End If
-
                 ColdParameter_Filename = params.Temp_Folder & "\" & Dosrow("elektr_dossiernr").ToString & "_C_" & Now.ToString("yyyyMMddhhmmss") & ".txt"
                 ' Must be reset per dossier because Set_Cold_parameter creates a new file only
                 ' when the count is 1.
                 FileNumber = 0
-                If My.Settings.DemoMode = "True" Then
-                    If FileNumber > 0 Then
-                        Create_Demo_Cold_ZipFile()
-                        Rename(ColdParameter_Filename, params.ZipFolder & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".ret")
-                        Rename(IO.Path.GetDirectoryName(ColdParameter_Filename) & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".zip", params.ZipFolder & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".zip")
-                    End If
-                End If
             End If
             Select Case Dosrow("Dokumenttyp")
                 Case 1              'Datei
@@ -357,7 +352,7 @@ Public Class clsVerarbeitung
                 ' A job without documents gets status 4 right after status 1.
                 db.Update_Jobstatus(r(0), 4)
             End If
-            If My.Settings.DemoMode = "True" Then
+            If My.Settings.DemoMode = "True" And FileNumber > 0 Then
                 Create_Demo_Cold_ZipFile()
                 Rename(ColdParameter_Filename, params.ZipFolder & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".ret")
                 Rename(IO.Path.GetDirectoryName(ColdParameter_Filename) & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".zip", params.ZipFolder & "\" & IO.Path.GetFileNameWithoutExtension(ColdParameter_Filename) & ".zip")

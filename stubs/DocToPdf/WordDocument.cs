@@ -22,7 +22,8 @@ namespace Syncfusion.DocIO.DLS
             bool zip = head[0] == (byte)'P' && head[1] == (byte)'K' && head[2] == 3 && head[3] == 4;
             if (!ole && !zip)
                 throw new IOException("Not a Word document: " + fileName);
-            FileName = fileName;
+            // The caller's paths use '\' (Windows); GetFullPath gives the name that soffice understands.
+            FileName = Path.GetFullPath(fileName);
         }
 
         public string FileName { get; }

@@ -41,7 +41,7 @@ Namespace My
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
-         Global.System.Configuration.DefaultSettingValueAttribute("run/temp")> _
+         Global.System.Configuration.DefaultSettingValueAttribute("/srv/edkb17/temp")> _
         Public ReadOnly Property Temp_Folder() As String
             Get
                 Return CType(Me("Temp_Folder"), String)
@@ -50,7 +50,7 @@ Namespace My
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
-         Global.System.Configuration.DefaultSettingValueAttribute("run/zip")> _
+         Global.System.Configuration.DefaultSettingValueAttribute("/srv/edkb17/zip")> _
         Public ReadOnly Property ZIP_Folder() As String
             Get
                 Return CType(Me("ZIP_Folder"), String)
