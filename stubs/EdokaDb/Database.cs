@@ -189,9 +189,13 @@ public class Database
         }
         else
         {
+            // Like SQL Server, an output parameter that the procedure does not set keeps the value sent.
             object[] a = archive.Rows.FirstOrDefault(r => (string)archive.Get(r, "dokumentid") == id);
-            p["@colddokumentid"] = a == null ? null : archive.Get(a, "colddokumentid");
-            p["@coldpartnernr"] = a == null ? null : archive.Get(a, "coldpartnernr");
+            if (a != null)
+            {
+                p["@colddokumentid"] = archive.Get(a, "colddokumentid");
+                p["@coldpartnernr"] = archive.Get(a, "coldpartnernr");
+            }
         }
         return new Result();
     }
