@@ -85,6 +85,40 @@ Public Class TestEnvironment
         Return String.Join(vbLf, Directory.GetFiles(folder, "*.log").Select(Function(f) File.ReadAllText(f)))
     End Function
 
+    ''' <summary>
+    ''' Drops an archive reply into ZIP_Folder: the marker name.ret with the parameter lines, and
+    ''' name.zip (or name.tgz) holding one PDF per file name.
+    ''' </summary>
+    Public Sub WriteReply(name As String, tgz As Boolean, lines As String(), files As String())
+        File.WriteAllLines(Path.Combine(ZipFolder, name & ".ret"), lines)
+        Dim pdf As Byte() = File.ReadAllBytes(Path.Combine(TempFolder, "dokumente", "Demo_OnDemand_Dokument.pdf"))
+        If tgz Then
+            Using tar As New ICSharpCode.SharpZipLib.Tar.TarOutputStream(New ICSharpCode.SharpZipLib.GZip.GZipOutputStream(File.Create(Path.Combine(ZipFolder, name & ".tgz"))), Text.Encoding.UTF8)
+                For Each f As String In files
+                    Dim entry As ICSharpCode.SharpZipLib.Tar.TarEntry = ICSharpCode.SharpZipLib.Tar.TarEntry.CreateTarEntry(f & ".pdf")
+                    entry.Size = pdf.Length
+                    tar.PutNextEntry(entry)
+                    tar.Write(pdf, 0, pdf.Length)
+                    tar.CloseEntry()
+                Next
+            End Using
+        Else
+            Using zip As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(Path.Combine(ZipFolder, name & ".zip")))
+                For Each f As String In files
+                    zip.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry(f & ".pdf"))
+                    zip.Write(pdf, 0, pdf.Length)
+                Next
+            End Using
+        End If
+    End Sub
+
+    ''' <summary>The entry names of a ZIP held as bytes, e.g. in a table of the stand-in.</summary>
+    Public Shared Function ZipEntries(zip As Byte()) As String()
+        Using archive As New ICSharpCode.SharpZipLib.Zip.ZipFile(New MemoryStream(zip))
+            Return archive.Cast(Of ICSharpCode.SharpZipLib.Zip.ZipEntry)().Select(Function(e) e.Name).ToArray()
+        End Using
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not database.HasExited Then database.Kill()
         database.WaitForExit()

@@ -189,13 +189,10 @@ public class Database
         }
         else
         {
-            // Like SQL Server, an output parameter that the procedure does not set keeps the value sent.
+            // A document in neither table gets empty ids.
             object[] a = archive.Rows.FirstOrDefault(r => (string)archive.Get(r, "dokumentid") == id);
-            if (a != null)
-            {
-                p["@colddokumentid"] = archive.Get(a, "colddokumentid");
-                p["@coldpartnernr"] = archive.Get(a, "coldpartnernr");
-            }
+            p["@colddokumentid"] = a == null ? "" : archive.Get(a, "colddokumentid");
+            p["@coldpartnernr"] = a == null ? "" : archive.Get(a, "coldpartnernr");
         }
         return new Result();
     }

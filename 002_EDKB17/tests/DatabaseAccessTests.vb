@@ -1,0 +1,23 @@
+Public Class DatabaseAccessTests
+
+    <Fact>
+    Public Sub Documents_and_ZIPs_travel_to_and_from_the_database_byte_for_byte()
+        Using env As New TestEnvironment
+            env.StartService()
+            Dim db As New clsDBZugriffe
+
+            Assert.Equal("True", db.get_dokumnet_from_db("DOK-1001-1", "Vertrag.pdf"))
+            Dim stored As Byte() = env.Rows("doks").Cast(Of DataRow)().Single(Function(r) r("dokumentid") = "DOK-1001-1")("dokument")
+            Assert.Equal(stored, File.ReadAllBytes(Path.Combine(env.TempFolder, "Vertrag.pdf")))
+            Assert.Equal("False", db.get_dokumnet_from_db("DOK-UNBEKANNT", "Unbekannt.pdf"))
+
+            Dim zip As String = Path.Combine(env.TempFolder, "antwort.zip")
+            File.WriteAllBytes(zip, {80, 75, 5, 6, 1, 2, 3})
+            Assert.True(db.Save_ZipFile(1002, zip))
+            Assert.True(db.Save_ZipFile_Edoka_doc_Retrival(5001, zip))
+            Assert.Equal(File.ReadAllBytes(zip), env.Rows("Elektr_Dossier_ZIP")(0)("ZipFile"))
+            Assert.Equal(File.ReadAllBytes(zip), env.Rows("EDOKA_Doc_Retrival_Job")(0)("ZipFile"))
+        End Using
+    End Sub
+
+End Class
