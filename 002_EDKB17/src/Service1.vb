@@ -267,8 +267,7 @@ Public Class Service1
         If My.Settings.DemoMode = "True" OrElse My.Settings.DebugMode = "True" Then Exit Sub
         Dim extractfileordner As String
 
-        ' The folder follows the EDOKA_Doc_Retrival field rather than the optional parameter.
-        If EDOKA_Doc_Retrival = True Then
+        If EDOKA_Dokument_Retrival = True Then
             extractfileordner = My.Settings.Temp_Folder & "\dr\"
         Else
             extractfileordner = My.Settings.Temp_Folder & "\"
