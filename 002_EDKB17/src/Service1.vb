@@ -13,8 +13,7 @@ Public Class Service1
     Private WithEvents fwinput As New IO.FileSystemWatcher
     Private WithEvents CheckTimer As New Timers.Timer
     ''' <summary>
-    ''' Set by Process_files for each marker file and read later by Delete_tempFiles to pick the
-    ''' temp subfolder, so it reflects the marker file handled most recently.
+    ''' Set by Process_files for each marker file to pick the retrieval branch.
     ''' </summary>
     Dim EDOKA_Doc_Retrival As Boolean = False
 
