@@ -12,7 +12,6 @@ public class TdsSession
     const byte PacketBatch = 0x01, PacketRpc = 0x03, PacketReply = 0x04, PacketLogin = 0x10, PacketPrelogin = 0x12;
     const ushort DoneMore = 0x01, DoneError = 0x02, DoneCount = 0x10;
     const ushort CmdSelect = 0xC1, CmdInsert = 0xC3, CmdUpdate = 0xC5, CmdDefault = 0xE0;
-    static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
     static readonly Encoding Latin1 = Encoding.Latin1;
 
     readonly TcpClient client;
@@ -106,7 +105,7 @@ public class TdsSession
     void Login(Reply reply)
     {
         reply.EnvChange(1, Reply.BVarChar("edoka"), Reply.BVarChar("master"));
-        reply.EnvChange(7, new byte[] { 5 }.Concat(Collation).ToArray(), new byte[] { 0 });
+        reply.EnvChange(7, new byte[] { 5 }.Concat(Reply.Collation).ToArray(), new byte[] { 0 });
         var ack = new MemoryStream();
         ack.WriteByte(1);
         ack.Write(new byte[] { 0x74, 0x00, 0x00, 0x04 });
@@ -288,7 +287,7 @@ public class TdsSession
 /// <summary>The tokens of one reply message.</summary>
 public class Reply
 {
-    static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
+    public static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
     static readonly DateTime Epoch = new DateTime(1900, 1, 1);
     readonly MemoryStream buffer = new MemoryStream();
     readonly BinaryWriter writer;
