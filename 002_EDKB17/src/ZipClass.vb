@@ -203,7 +203,7 @@ Public Class ZipClass
             fastzip.ExtractZip(Filename, extractto, ok_filefilter)
 
         End If
-        If My.Settings.Strukturaufloesen <> "True" Then Rename_Files_EDOKA_Doc_Retrival(JobNr, retfilename, extractto)
+        If My.Settings.Strukturaufloesen <> "True" Then Rename_Files_EDOKA_Doc_Retrival(JobNr, retfilename, extractto) Else Create_new_zip(extractto)
     End Sub
     Private Sub Rename_Files_EDOKA_Doc_Retrival(ByVal Jobnr As Integer, ByVal retfilename As String, filepath As String)
         Dim line As String

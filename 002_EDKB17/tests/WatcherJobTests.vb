@@ -84,4 +84,23 @@ Public Class WatcherJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub With_Strukturaufloesen_a_retrieval_job_reply_is_zipped_unrenamed_and_stored_in_the_job()
+        Using env As New TestEnvironment
+            env.SetSetting("Strukturaufloesen", "True")
+            env.SetSetting("tgz_return", "True")
+            env.WriteReply("5001_DR_20261201120000", True,
+                {"[-d EDOKA_PARTNER] [-q NRDOK00 = 'C0000512' ] [-o 5001_DR_202612011200001] [-a]"},
+                {" 5001_DR_202612011200001"})
+            Dim service As TestService = env.StartService()
+
+            service.CheckForRetFiles()
+
+            Assert.Equal(2, env.Status("EDOKA_Doc_Retrival_Job", 5001))
+            Dim job As DataRow = env.Rows("EDOKA_Doc_Retrival_Job").Cast(Of DataRow)().Single(Function(r) r("Jobnr") = 5001)
+            Assert.Equal({" 5001_DR_202612011200001.pdf"}, TestEnvironment.ZipEntries(job("ZipFile")))
+            Assert.False(Directory.Exists(Path.Combine(env.TempFolder, "dr", "5001")))
+        End Using
+    End Sub
+
 End Class
