@@ -46,6 +46,7 @@ Public Class clsDBZugriffe
 
             Try
                 da.Fill(m_DossierDaten)
+                Return True
             Catch ex As Exception 'if error occurs
                 Return False
             Finally
@@ -72,6 +73,7 @@ Public Class clsDBZugriffe
             .Connection.Open()
             Try
                 .ExecuteNonQuery()
+                Return True
             Catch ex As Exception 'if error occurs
                 Return False
             Finally
@@ -99,6 +101,7 @@ Public Class clsDBZugriffe
             .Connection.Open()
             Try
                 .ExecuteNonQuery()
+                Return True
             Catch ex As Exception 'if error occurs
                 Return False
             Finally
@@ -125,6 +128,7 @@ Public Class clsDBZugriffe
             .Connection.Open()
             Try
                 .ExecuteNonQuery()
+                Return True
             Catch ex As Exception 'if error occurs
                 Return False
             Finally
@@ -152,6 +156,7 @@ Public Class clsDBZugriffe
             .Connection.Open()
             Try
                 .ExecuteNonQuery()
+                Return True
             Catch ex As Exception 'if error occurs
                 Return False
             Finally
@@ -252,11 +257,12 @@ Public Class clsDBZugriffe
             Dim iUpperBound As Long = UBound(aoBytes)
             dokumenttemp = Globals.params.Temp_Folder + "\" & dokumentname 'here the row in the database is written the filename             ' "according to" the filename, the blob (memo) is written in the file. 
             ' Create a FileStream, pass it to the oBinaryWriter object
-            Dim fStream As New System.IO.FileStream(dokumenttemp, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
-            ' Write byte array into the file with help of oBinaryWriter
-            fStream.Write(aoBytes, 0, iUpperBound + 1)
-            fStream.Close()
+            Using fStream As New System.IO.FileStream(dokumenttemp, IO.FileMode.Create, IO.FileAccess.Write)
+                ' Write byte array into the file with help of oBinaryWriter
+                fStream.Write(aoBytes, 0, iUpperBound + 1)
+            End Using
         Catch e As Exception
+            objConnection.Close()
             Return False
         End Try
 
@@ -318,6 +324,7 @@ Public Class clsDBZugriffe
                 objDataAdapter.Update(dsTemp, "profil")
             End If
         Catch e As Exception
+            objConnection.Close()
             Return False
         End Try
 
@@ -427,6 +434,7 @@ Public Class clsDBZugriffe
                 objDataAdapter.Update(dsTemp, "docs")
             End If
         Catch e As Exception
+            objConnection.Close()
             Return False
         End Try
 
