@@ -78,7 +78,7 @@ Public Class clsVerarbeitung
                     Dim objcolddokid As String
                     objcolddokid = dbzugriff.get_colddokumentid(Dosrow("dokumentid"), 0)
                     If objcolddokid = "Office" Then                    ' Datei liegt in der Datenbank
-                        ' Any failure in export or conversion skips this document without logging;
+                        ' Any failure in export or conversion is logged and skips this document;
                         ' the dossier continues.
                         Try
                             dbzugriff.get_dokumnet_from_db(Dosrow("Dokumentid"), Dosrow("Dokumentname"))
@@ -107,6 +107,7 @@ Public Class clsVerarbeitung
 
                             End If
                         Catch ex As Exception
+                            PrintLog(ex.Message, EventLogEntryType.Information)
                         End Try
                     Else
                         ' Increment before the call: the new count picks create or append and
@@ -163,9 +164,7 @@ Public Class clsVerarbeitung
         FileOpen(1, ColdParameter_Filename, OpenMode.Input)
         Dim Line As String
         While Not EOF(1)
-            ' Input stops at a comma as well as at line end, so a parameter line must hold no
-            ' comma.
-            Input(1, Line)
+            Line = LineInput(1)
             ' IndexOf gives -1 when the marker is missing, so -1 + 11 = 10; a value below 11 means
             ' fall back to the other spelling.
             Dim idx1 As Integer = Line.IndexOf("NRDOK00 = '") + 11
@@ -258,10 +257,11 @@ Public Class clsVerarbeitung
     ''' name, or "" on failure.
     ''' </summary>
     Function Convert_word_to_pdf(ByVal Filename As String) As String
+        Dim wordDocument As WordDocument = Nothing
         Try
             OutputFilename = System.IO.Path.GetDirectoryName(Filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(Filename) & ".pdf"
 
-            Dim wordDocument As New WordDocument(Filename, FormatType.Automatic)
+            wordDocument = New WordDocument(Filename, FormatType.Automatic)
             wordDocument.ChartToImageConverter = New Syncfusion.OfficeChartToImageConverter.ChartToImageConverter()
             Dim pdfDocument As PdfDocument = New DocToPDFConverter().ConvertToPDF(wordDocument)
             pdfDocument.Save(OutputFilename)
@@ -270,6 +270,8 @@ Public Class clsVerarbeitung
             wordDocument.Close()
             Return System.IO.Path.GetFileName(OutputFilename)
         Catch ex As Exception
+            PrintLog(ex.Message, EventLogEntryType.Information)
+            If wordDocument IsNot Nothing Then wordDocument.Close()
             Return ""
         End Try
     End Function

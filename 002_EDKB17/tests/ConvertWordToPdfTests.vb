@@ -23,13 +23,14 @@ Public Class ConvertWordToPdfTests
     End Sub
 
     <Fact>
-    Public Sub A_file_that_is_no_Word_document_gives_an_empty_name()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "edkb17tests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "Kaputt.docx"), "kein Word-Dokument")
+    Public Sub A_file_that_is_no_Word_document_gives_an_empty_name_and_a_log_entry()
+        Using env As New TestEnvironment
+            File.WriteAllText(Path.Combine(env.TempFolder, "Kaputt.docx"), "kein Word-Dokument")
 
-        Assert.Equal("", New clsVerarbeitung().Convert_word_to_pdf(folder & "\Kaputt.docx"))
-        Assert.False(File.Exists(Path.Combine(folder, "Kaputt.pdf")))
+            Assert.Equal("", New clsVerarbeitung().Convert_word_to_pdf(env.TempFolder & "\Kaputt.docx"))
+            Assert.False(File.Exists(Path.Combine(env.TempFolder, "Kaputt.pdf")))
+            Assert.Contains("Kaputt.docx", env.LogText())
+        End Using
     End Sub
 
 End Class
