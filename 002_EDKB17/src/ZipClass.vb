@@ -42,8 +42,11 @@ Public Class ZipClass
         Dim gzipStream As Stream = New GZipInputStream(inStream)
 
         Dim tarArchive As TarArchive = TarArchive.CreateInputTarArchive(gzipStream)
-        tarArchive.ExtractContents(destFolder)
-        tarArchive.Close()
+        Try
+            tarArchive.ExtractContents(destFolder)
+        Finally
+            tarArchive.Close()
+        End Try
 
         gzipStream.Close()
         inStream.Close()
@@ -54,11 +57,11 @@ Public Class ZipClass
         FileOpen(1, retfilename, OpenMode.Input)
         Dim dtDokBez As New DataTable
         Dim DBAccess As New clsDBZugriffe
-        Dim Directory As String
+        Dim Directory As String = filepath
 
         While Not EOF(1)
 
-            Input(1, line)
+            line = LineInput(1)
             Try
                 Dim iStart As Integer
                 Dim laenge As Integer
@@ -106,7 +109,7 @@ Public Class ZipClass
                     System.IO.File.Move(filepath & "\" & oldrename & ".pdf", DokDirectory & "\" & dtDokBez.Rows(0).Item(4).ToString & "_" & newname)
 
                 Catch ex As Exception
-
+                    PrintLog(ex.Message, EventLogEntryType.Information)
                 End Try
 
             Catch ex As Exception
@@ -120,13 +123,13 @@ Public Class ZipClass
         Dim line As String
         FileOpen(1, retfilename, OpenMode.Input)
         Dim dtDokBez As New DataTable
-        Dim Directory As String
+        Dim Directory As String = filepath
         Dim DBAccess As New clsDBZugriffe
         Dim Filename As String
 
         While Not EOF(1)
 
-            Input(1, line)
+            line = LineInput(1)
             Try
                 Dim iStart As Integer
                 Dim laenge As Integer
@@ -149,6 +152,7 @@ Public Class ZipClass
                 End If
                 Directory = My.Settings.Temp_Folder & "\" & dossiernr.ToString
 
+                Filename = ""
                 For Each Filen As String In IO.Directory.GetFiles(Directory, "*.*")
                     If Filen.IndexOf(oldrename) > -1 Then
                         Filename = Filen
@@ -207,15 +211,15 @@ Public Class ZipClass
     End Sub
     Private Sub Rename_Files_EDOKA_Doc_Retrival(ByVal Jobnr As Integer, ByVal retfilename As String, filepath As String)
         Dim line As String
-        FileOpen(1, retfilename, OpenMode.Input)
         Dim DBAccess As New clsDBZugriffe
         Dim Filename As String
-        Dim Directory1 As String
+        Dim Directory1 As String = filepath
         Dim dtDokbez As New DataTable
         dtDokbez = DBAccess.Get_DokumentIDs_from_Job(Jobnr)
+        FileOpen(1, retfilename, OpenMode.Input)
 
         While Not EOF(1)
-            Input(1, line)
+            line = LineInput(1)
             Try
                 Dim iStart As Integer
                 Dim laenge As Integer
@@ -239,6 +243,7 @@ Public Class ZipClass
 
                 Directory1 = Directory
 
+                Filename = ""
                 For Each Filen As String In IO.Directory.GetFiles(Directory, "*.*")
                     If Filen.IndexOf(oldrename) > -1 Then
                         Filename = Filen
@@ -264,6 +269,9 @@ Public Class ZipClass
                     End If
 
                 Next
+                newname = newname.Replace("/", "_")
+                newname = newname.Replace("\", "_")
+                newname = newname.Replace(":", "_")
                 Rename(Filename, Directory & "\" & newname)
 
 

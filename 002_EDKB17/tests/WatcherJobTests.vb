@@ -85,6 +85,23 @@ Public Class WatcherJobTests
     End Sub
 
     <Fact>
+    Public Sub With_Strukturaufloesen_a_reply_for_documents_the_database_does_not_name_is_stored_unsorted()
+        Using env As New TestEnvironment
+            env.SetSetting("Strukturaufloesen", "True")
+            env.WriteReply("1002_C_20261201120000", False,
+                {"[-d EDOKA_PARTNER] [-q NRDOK00 = 'C9999999' ] [-o 1002_C_202612011200001] [-a]"},
+                {" 1002_C_202612011200001"})
+            Dim service As TestService = env.StartService()
+
+            service.CheckForRetFiles()
+
+            Assert.Equal(4, env.Status("Elektr_Dossier", 1002))
+            Dim stored As DataRow = env.Rows("Elektr_Dossier_ZIP").Cast(Of DataRow)().Single()
+            Assert.Equal({" 1002_C_202612011200001.pdf"}, TestEnvironment.ZipEntries(stored("ZipFile")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub With_Strukturaufloesen_a_retrieval_job_reply_is_zipped_unrenamed_and_stored_in_the_job()
         Using env As New TestEnvironment
             env.SetSetting("Strukturaufloesen", "True")
