@@ -100,9 +100,11 @@ Public Class Service1
 
                     Try
                         ' Renaming to "_done" changes the extension, so later scans skip this
-                        ' marker. A failed rename is ignored and processing still goes ahead.
+                        ' marker. A failed rename is logged and the marker is not processed.
                         Rename(fn, fn & "_done")
                     Catch ex As Exception
+                        PrintOut(ex.Message)
+                        Continue For
                     End Try
 
                     ' The original name is passed; the archive name and the "_done" marker name
@@ -119,6 +121,8 @@ Public Class Service1
                     Try
                         Rename(fn, fn & "_done")
                     Catch ex As Exception
+                        PrintOut(ex.Message)
+                        Continue For
                     End Try
 
                     Process_files(dra.FullName, False)
