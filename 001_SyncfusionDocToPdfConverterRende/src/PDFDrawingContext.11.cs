@@ -365,7 +365,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                             //Calculates the remaining bounds to fill background color.
                             remaingingBounds = new RectangleF(ltWidget.IntersectingBounds[i].Right, remaingingBounds.Y, remaingingBounds.Right - ltWidget.IntersectingBounds[i].Right, remaingingBounds.Height);
                         }
-                        else if (remaingingBounds.X > intersectionBounds.Right)
+                        else if (remaingingBounds.X < intersectionBounds.Right)
                         {
                             //Calculates the remaining bounds to fill background color.
                             remaingingBounds = new RectangleF(intersectionBounds.Right, remaingingBounds.Y, remaingingBounds.Right - intersectionBounds.Right, remaingingBounds.Height);
@@ -435,9 +435,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 if (rightMostRight < ltWidget.ChildWidgets[j].Bounds.Right)
                     rightMostRight = ltWidget.ChildWidgets[j].Bounds.Right;
             }
-            // X stays at the line start; only the width comes from the non-floating children's
-            // leftmost and rightmost edges.
-            RectangleF childItemBounds = new RectangleF(lineBounds.X, lineBounds.Y, rightMostRight - leftMostLeft, lineBounds.Height);
+            // X and width come from the non-floating children's leftmost and rightmost edges.
+            RectangleF childItemBounds = new RectangleF(leftMostLeft, lineBounds.Y, rightMostRight - leftMostLeft, lineBounds.Height);
 
             return childItemBounds;
         }

@@ -152,7 +152,6 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			        graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality;
 			        graphics.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic;
 			        Color color = textWatermark.Color;
-			        color = ChangeColorBrightness(color, 0.5f);
 			        graphics.DrawString(textWatermark.Text, font,
 						new SolidBrush(color), 0, 0);
 			        System.Drawing.Drawing2D.GraphicsState graphicsState = PDFGraphics.DirectPDFSave();
@@ -219,7 +218,6 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			        graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality;
 			        graphics.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic;
 			        Color color = textWatermark.Color;
-			        color = ChangeColorBrightness(color, 0.5f);
 			        graphics.DrawString(textWatermark.Text, font,
 						new SolidBrush(color), 0, 0);
 			        MemoryStream stream = new MemoryStream();

@@ -615,8 +615,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 destHeight = 1;
             Bitmap bitmap = new Bitmap(destWidth, destHeight);
             bitmap.SetResolution(srcImage.HorizontalResolution, srcImage.VerticalResolution);
-            PdfImage image = PdfImage.FromImage(bitmap);
-            PDFGraphics.DrawImage(image,new System.Drawing.Rectangle(destX, destY, destWidth, destHeight));
+            using (Graphics graphics = Graphics.FromImage(bitmap))
+                graphics.DrawImage(srcImage, new System.Drawing.Rectangle(destX, destY, destWidth, destHeight));
             return bitmap;
         }
         private void AddBookmarkCrossRef(RectangleF bounds)

@@ -128,7 +128,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 
             //Process for the tab aligning center
             startIndex = 0;
-            // The center pass reuses diffwidth from the right pass until a center run sets it.
+            // Each center run starts with no shift; only a run that fits before its stop sets one.
             swDumpStart = true;
             for (int i = 0; i < widget.ChildWidgets.Count; i++)
             {
@@ -140,6 +140,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 
                         startIndex = i;
                         swDumpStart = false;
+                        diffwidth = 0;
                         //Update the center justified end char width spacing...
                         if (widget.ChildWidgets.Count > i-1 && i!=0)
                         {
@@ -297,9 +298,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 // condition does not depend on i.
                 if (paragraph.IsInCell && paragraph.ParagraphFormat.Tabs.Count != 0 && paragraph.ParagraphFormat.Tabs[0].Justification == Syncfusion.DocIO.DLS.TabJustification.Decimal)
                 {
-                    // With a single child, the shift is computed here and applied by the i == 0
-                    // call below in the same pass.
-                    if (isDecimalTabStart || ltWidget.ChildWidgets.Count == 1)
+                    // The shift is computed once, at the first child. Each child is then moved by
+                    // it once: the first by the i == 0 call below, every later one here.
+                    if (i == 0)
                     {
                         isDecimalTabStart = false;
                         // The whole cell content from index 0 is aligned against the cell's client
@@ -308,10 +309,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     }
                     else
                     {
-                        isDecimalTabStart = IsDecimalTabStart(ltWidget, decimalTabStart, false, i, widthToShift, true);
+                        isDecimalTabStart = IsDecimalTabStart(ltWidget, i, false, i, widthToShift, true);
                     }
-                    // With several children the shift is still 0 at i == 0, so this call only arms
-                    // the start flag.
                     if (i == 0)
                     {
                         isDecimalTabStart = IsDecimalTabStart(ltWidget, decimalTabStart, false, i, widthToShift, true);

@@ -199,14 +199,13 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             SizeF size = new SizeF();
             Font listFont = paragraphInfo.ListFont.GetFont();
             WListLevel level = paragraph.GetListLevel(listFormat);
-            // For a picture bullet the width of the bullet is returned on its own, without the
-            // list-tab offset or the alignment offset. This is unlike the text path below.
+            // A picture bullet is measured as a picture; the offsets below apply to it as to text.
             if (paragraphInfo.CurrentListType == ListType.Bulleted && level.PicBullet != null)
             {
                 size = MeasurePictureBulletSize(level.PicBullet, listFont);
-                return size.Width;
             }
-            size = MeasureString(paragraphInfo.ListValue, listFont, null, paragraphInfo.CharacterFormat, true);
+            else
+                size = MeasureString(paragraphInfo.ListValue, listFont, null, paragraphInfo.CharacterFormat, true);
             // The offset is measured leftward from the text start. It is -|ListTab|, minus half
             // the width for centred numbers or the full width for right-aligned ones. For example,
             // with ListTab 18 and width 10: Left gives -18, Center gives -23, Right gives -28.

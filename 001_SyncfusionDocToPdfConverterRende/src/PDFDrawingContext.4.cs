@@ -339,8 +339,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 this.PDFGraphics.DrawString(text, pdfFont, brush, bounds, pdfStrFormat, true);
             }
 
-            // The clip is restored on the normal path too, so the next widget starts from the clip
-            // captured at entry.
+            // The transform and the clip are restored on the normal path too, so the next widget
+            // starts from the state captured at entry.
+            this.PDFGraphics.ResetTransform();
             this.ResetClip(clipBounds);
         }
         #endregion
@@ -475,8 +476,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                         double _txtMargin = _txtBox.TextFrame.InternalMargin.Left;
 
                         float translateValueVertical_1 = (topPointOfTxtBox - bounds.Y) + (bounds.X - leftPointOfTxtBox) + (float)_txtMargin;
-                        if (_txtBox.TextFrame.TextDirection == TextDirection.VerticalBottomToTop
-                            || _txtBox.TextFrame.TextDirection == TextDirection.VerticalTopToBottom)
+                        if (_txtBox.TextFrame.TextDirection == TextDirection.VerticalBottomToTop)
                         {
                             float translateValue = GetCellHeightForVerticalText(picture) + leftPointOfTxtBox - bounds.Y - bounds.Width - (float)_txtMargin;
                             this.PDFGraphics.TranslateTransform(translateValue, translateValueVertical_1);

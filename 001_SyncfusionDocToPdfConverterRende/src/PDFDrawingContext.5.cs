@@ -610,10 +610,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             {
                 LayoutedWidget owner = (ltWidget as LayoutedWidget).Owner;
                 LayoutedWidget cellWidget = (ltWidget as LayoutedWidget).Owner;
-                // The condition (not a row) or (not a shape) is always true, because no widget is
-                // both. The loop therefore climbs to the root, leaving owner null and cellWidget
-                // as the outermost cell.
-                while (owner != null && (!(owner.Widget is WTableRow) || !(owner.Widget is Shape)))
+                // The loop climbs to the nearest row or shape, leaving cellWidget as the cell
+                // directly below it.
+                while (owner != null && (!(owner.Widget is WTableRow) && !(owner.Widget is Shape)))
                 {
                     if (owner.Widget is WTableCell)
                         cellWidget = owner;

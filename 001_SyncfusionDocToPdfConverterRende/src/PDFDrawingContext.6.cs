@@ -297,10 +297,10 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 clipBounds.X = ownerClipBounds.X;
             if (ownerClipBounds.Y > clipBounds.Y)
                 clipBounds.Y = ownerClipBounds.Y;
-            if (ownerClipBounds.Y + ownerClipBounds.Width < clipBounds.Y + clipBounds.Width)
-                clipBounds.Width = (ownerClipBounds.Y + ownerClipBounds.Width) - clipBounds.Y;
-            if (ownerClipBounds.X + ownerClipBounds.Height < clipBounds.X + clipBounds.Height)
-                clipBounds.Height = (ownerClipBounds.X + ownerClipBounds.Height) - clipBounds.X;
+            if (ownerClipBounds.X + ownerClipBounds.Width < clipBounds.X + clipBounds.Width)
+                clipBounds.Width = (ownerClipBounds.X + ownerClipBounds.Width) - clipBounds.X;
+            if (ownerClipBounds.Y + ownerClipBounds.Height < clipBounds.Y + clipBounds.Height)
+                clipBounds.Height = (ownerClipBounds.Y + ownerClipBounds.Height) - clipBounds.Y;
 
             // Negative sizes, where there is no overlap, become zero rather than inverted.
             clipBounds.Width = clipBounds.Width < 0 ? 0 : clipBounds.Width;
@@ -632,7 +632,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 Font charFont = charFormat != null && charFormat.SubSuperScript != SubSuperScript.None ? new Font(font.Name, font.Size / DEF_SCRIPT_FACTOR, font.Style) : font;
                 if (charFont.Name == "Arial Narrow" && charFont.Style == FontStyle.Bold)
                     text = text.Replace(ControlChar.NonBreakingSpaceChar, ControlChar.SpaceChar);
-                PdfFont pdfFont = new PdfTrueTypeFont(charFont);
+                PdfFont pdfFont = new PdfTrueTypeFont(charFont, true);
                 PdfBrush pdfBrush = new PdfSolidBrush(GetTextColor(charFormat));
                 PdfStringFormat pdfFormat = PDFGraphics.ConvertFormat(format);
                 // Right-to-left character formatting is carried over to the PDF string format.

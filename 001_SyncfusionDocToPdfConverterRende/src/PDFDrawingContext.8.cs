@@ -230,7 +230,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			{
 				diagonalDown = cell.OwnerRow.OwnerTable.TableFormat.Borders.DiagonalDown;
 			}
-			if ((diagonalDown.IsBorderDefined && diagonalDown.BorderType != BorderStyle.Cleared) || diagonalDown.BorderType != BorderStyle.None)
+			if ((diagonalDown.IsBorderDefined && diagonalDown.BorderType != BorderStyle.Cleared) && diagonalDown.BorderType != BorderStyle.None)
 			{
 				// The down diagonal runs from top-left to bottom-right, and the up diagonal from
 				// bottom-left to top-right, both within the adjusted rectangle.
@@ -245,7 +245,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			{
 				diagonalUp = cell.OwnerRow.OwnerTable.TableFormat.Borders.DiagonalUp;
 			}
-			if ((diagonalUp.IsBorderDefined && diagonalUp.BorderType != BorderStyle.Cleared) || diagonalUp.BorderType != BorderStyle.None)
+			if ((diagonalUp.IsBorderDefined && diagonalUp.BorderType != BorderStyle.Cleared) && diagonalUp.BorderType != BorderStyle.None)
 			{
 				DrawBorder(diagonalUp, new PointF(cellRect.Left, cellRect.Bottom), new PointF(cellRect.Right, cellRect.Top));
 			}

@@ -91,9 +91,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             {
                 LayoutedWidget widget = page.PageWidgets[collIndex];
                 // Header and footer widgets count as behind-text only when they are a first-page
-                // header (both comparisons test the same type). Every other widget is always
-                // treated as behind-text.
-                bool isBehindText = widget.Widget is HeaderFooter ? (widget.Widget as HeaderFooter).Type == HeaderFooterType.FirstPageHeader || (widget.Widget as HeaderFooter).Type== HeaderFooterType.FirstPageHeader : true;
+                // header or footer. Every other widget is always treated as behind-text.
+                bool isBehindText = widget.Widget is HeaderFooter ? (widget.Widget as HeaderFooter).Type == HeaderFooterType.FirstPageHeader || (widget.Widget as HeaderFooter).Type== HeaderFooterType.FirstPageFooter : true;
                 // When the header or footer has behind-text widgets, all of them are drawn once,
                 // before the first widget. The needTOBeDrawn flag keeps this from running again on
                 // later iterations.
