@@ -229,6 +229,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 		        }
 
 	        }
+            font.Dispose();
         }
         /// <summary>
         /// A negative factor darkens by scaling each channel by 1 + factor. For example, -0.25
@@ -477,12 +478,15 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 if (font.Name == "Arial Narrow" && font.Style == FontStyle.Bold)
                     textWatermark.Text = textWatermark.Text.Replace(ControlChar.NonBreakingSpaceChar, ControlChar.SpaceChar);
                 width = (int)graphics.MeasureString(textWatermark.Text, font).Width;
+                font.Dispose();
                 if (width <= maxWidth)
                 {
                     size = count;
                     count++;
                 }
             }
+            graphics.Dispose();
+            image.Dispose();
             return size;
         }
     }

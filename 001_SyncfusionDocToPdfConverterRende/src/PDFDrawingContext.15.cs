@@ -62,6 +62,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 width += GraphicsBmp.MeasureString(remainingString.ToUpper(), smallCapFont, new PointF(0, 0), format).Width;
             }
             size.Width = width;
+            smallCapFont.Dispose();
         }
 
         /// <summary>
@@ -74,7 +75,6 @@ namespace Syncfusion.DocToPdfConverter.Rendering
         /// <returns></returns>
         private SizeF MeasureUnicodeString(string text, Font font, Font defaultFont, StringFormat format, WCharacterFormat charFormat)
         {
-            char[] charArray = text.ToCharArray();
             string otherText = null, unicodeText = null;
             // Arial and Times New Roman are replaced by Arial Unicode MS for the Unicode runs.
             // defaultFont still measures the other runs.
@@ -83,6 +83,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 
             if (font.Name == "Arial Narrow" && font.Style == FontStyle.Bold)
                 text = text.Replace(ControlChar.NonBreakingSpaceChar, ControlChar.SpaceChar);
+            char[] charArray = text.ToCharArray();
 
             float width = 0;
             int i = 0;

@@ -102,6 +102,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     // The highlight is as tall as the measured text and not the line bounds, so it
                     // covers the glyphs only.
                     PDFGraphics.DrawRectangle(new PdfSolidBrush(charFormat.HighlightColor), bounds.X, bounds.Y, bounds.Width, textHeight.Height);
+                highlightBrush.Dispose();
             }
             float width = ltWidget.Bounds.Width;
             float topPosition = GetClipTopPosition(bounds, false);
@@ -132,6 +133,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 }
             }
             bool isNormal = charFormat.SubSuperScript == SubSuperScript.None;
+            // Upper-casing happens before emboss and engrave, so those shadows match the glyphs.
+            if (charFormat.AllCaps)
+                text = text.ToUpper();
             // Emboss and engrave draw a gray copy of the whole text offset by
             // DEF_EMBOSS_ENGRAVE_FACTOR, down-right for emboss and up-left for engrave. The real
             // text is drawn over it word by word below, so these copies must be drawn first.
@@ -161,10 +165,6 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 else
                     PDFGraphics.DrawString(text, embossPdfFont, brush1, new RectangleF(bounds.X - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Width, bounds.Height), format_emboss, true);
             }
-            // Upper-casing happens after emboss and engrave, so those shadows use the text's
-            // original case.
-            if (charFormat.AllCaps)
-                text = text.ToUpper();
             SizeF textsize = new SizeF();
             if(isUnicodeFont)
                 textsize = MeasureString(text, localFont, newFont, strFormat, charFormat);
