@@ -59,7 +59,7 @@ Public Class Service1
         ' System.Timers.Timer reads Interval in milliseconds.
         CheckTimer.Interval = params.TimeIntervall
         CheckTimer.Start()
-        fwinput.Path = My.Settings.ZIP_Folder.ToString
+        fwinput.Path = My.Settings.ZIP_Folder
 
         fwinput.EnableRaisingEvents = True
     End Sub
@@ -91,12 +91,12 @@ Public Class Service1
     Sub CheckForRetFiles()
         Dim di As New IO.DirectoryInfo(fwinput.Path)
         Threading.Thread.Sleep(5000)
-        Dim diar1 = di.GetFiles()
-        Dim dra As FileInfo
-        For Each dra In diar1
-            If dra.Extension = ".ret" Then
-                If IO.File.Exists(dra.FullName) = True Then
-                    Dim fn As String = dra.FullName
+        Dim files = di.GetFiles()
+        Dim droppedFile As FileInfo
+        For Each droppedFile In files
+            If droppedFile.Extension = ".ret" Then
+                If IO.File.Exists(droppedFile.FullName) = True Then
+                    Dim fn As String = droppedFile.FullName
 
                     Try
                         ' Renaming to "_done" changes the extension, so later scans skip this
@@ -109,14 +109,14 @@ Public Class Service1
 
                     ' The original name is passed; the archive name and the "_done" marker name
                     ' are both derived from it.
-                    Process_files(dra.FullName, True)
+                    Process_files(droppedFile.FullName, True)
                 End If
             End If
 
-            If dra.Extension = ".FAILED" Then
-                If IO.File.Exists(dra.FullName) = True Then
+            If droppedFile.Extension = ".FAILED" Then
+                If IO.File.Exists(droppedFile.FullName) = True Then
 
-                    Dim fn As String = dra.FullName
+                    Dim fn As String = droppedFile.FullName
 
                     Try
                         Rename(fn, fn & "_done")
@@ -125,7 +125,7 @@ Public Class Service1
                         Continue For
                     End Try
 
-                    Process_files(dra.FullName, False)
+                    Process_files(droppedFile.FullName, False)
                 End If
             End If
         Next
@@ -145,46 +145,46 @@ Public Class Service1
             Exit Sub
         End If
 
-        Dim d As New clsDBZugriffe
+        Dim db As New clsDBZugriffe
         ' The split runs on the full path, so the drop folder path must contain no underscore. For
         ' example, "C:\drop\12345_A.ret" gives "C:\drop\12345" and then the key "12345".
         Dim filenamewe As String = filename.Split("_")(0)
-        Dim fileondb As String = System.IO.Path.GetFileName(filenamewe)
+        Dim dossiernr As String = System.IO.Path.GetFileName(filenamewe)
         If OK = True Then
             'Hier die Zip-File in die DB schreiben.
 
             If My.Settings.Strukturaufloesen = "True" Then
-                Dim xyz As New ZipClass
+                Dim zip As New ZipClass
                 If My.Settings.tgz_return = "True" Then
 
                     ' The archive sits beside the marker, with the same base name and a .tgz or
                     ' .zip extension. For example, "12345_A.ret" pairs with "12345_A.tgz".
-                    xyz.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".tgz", fileondb, My.Settings.Temp_Folder & "\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".tgz", dossiernr, My.Settings.Temp_Folder & "\" & dossiernr, filename & "_done")
                 Else
-                    xyz.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".zip", fileondb, My.Settings.Temp_Folder & "\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".zip", dossiernr, My.Settings.Temp_Folder & "\" & dossiernr, filename & "_done")
                 End If
 
-                d.Set_Status_Erfolgreich(fileondb)
-                d.Save_ZipFile(fileondb, xyz.ZipFileName)
-                Delete_tempFiles(fileondb, xyz.ZipFileName)
+                db.Set_Status_Erfolgreich(dossiernr)
+                db.Save_ZipFile(dossiernr, zip.ZipFileName)
+                Delete_tempFiles(dossiernr, zip.ZipFileName)
                 Exit Sub
             Else
-                Dim xyz As New ZipClass
+                Dim zip As New ZipClass
                 If My.Settings.tgz_return = "True" Then
-                    xyz.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".tgz", fileondb, My.Settings.Temp_Folder & "\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".tgz", dossiernr, My.Settings.Temp_Folder & "\" & dossiernr, filename & "_done")
                 Else
 
-                    xyz.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".zip", fileondb, My.Settings.Temp_Folder & "\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip(System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".zip", dossiernr, My.Settings.Temp_Folder & "\" & dossiernr, filename & "_done")
 
                 End If
 
-                d.Set_Status_Erfolgreich(fileondb)
-                d.Save_ZipFile(fileondb, xyz.ZipFileName)
-                Delete_tempFiles(fileondb, xyz.ZipFileName)
+                db.Set_Status_Erfolgreich(dossiernr)
+                db.Save_ZipFile(dossiernr, zip.ZipFileName)
+                Delete_tempFiles(dossiernr, zip.ZipFileName)
                 Exit Sub
             End If
         Else
-            d.Set_Status_Failed(fileondb)
+            db.Set_Status_Failed(dossiernr)
         End If
     End Sub
 
@@ -213,49 +213,49 @@ Public Class Service1
 
 
     Sub Process_files_EDOKA_Doc_Retrival(ByVal filename As String, ByVal OK As Boolean)
-        Dim d As New clsDBZugriffe
+        Dim db As New clsDBZugriffe
         Dim filenamewe As String = filename.Split("_")(0)
-        Dim fileondb As String = System.IO.Path.GetFileName(filenamewe)
+        Dim jobnr As String = System.IO.Path.GetFileName(filenamewe)
 
         If OK = True Then
 
             If My.Settings.Strukturaufloesen = "True" Then
-                Dim xyz As New ZipClass
+                Dim zip As New ZipClass
                 Dim vollerPfad As String
                 If My.Settings.tgz_return = "True" Then
                     vollerPfad = System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".tgz"
-                    xyz.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, fileondb, My.Settings.Temp_Folder & "\dr\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, jobnr, My.Settings.Temp_Folder & "\dr\" & jobnr, filename & "_done")
                 Else
                     vollerPfad = System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".zip"
-                    xyz.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, fileondb, My.Settings.Temp_Folder & "\dr\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, jobnr, My.Settings.Temp_Folder & "\dr\" & jobnr, filename & "_done")
                 End If
 
-                d.Update_Jobstatus(fileondb, 2)
-                d.Save_ZipFile_Edoka_doc_Retrival(fileondb, xyz.ZipFileName)
-                Delete_tempFiles(fileondb, xyz.ZipFileName, True)
+                db.Update_Jobstatus(jobnr, 2)
+                db.Save_ZipFile_Edoka_doc_Retrival(jobnr, zip.ZipFileName)
+                Delete_tempFiles(jobnr, zip.ZipFileName, True)
                 Exit Sub
             Else
-                Dim xyz As New ZipClass
+                Dim zip As New ZipClass
                 Dim vollerPfad As String
                 If My.Settings.tgz_return = "True" Then
                     vollerPfad = System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".tgz"
-                    xyz.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, fileondb, My.Settings.Temp_Folder & "\dr\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, jobnr, My.Settings.Temp_Folder & "\dr\" & jobnr, filename & "_done")
                 Else
                     vollerPfad = System.IO.Path.GetDirectoryName(filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(filename) & ".zip"
-                    xyz.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, fileondb, My.Settings.Temp_Folder & "\dr\" & fileondb.ToString, filename & "_done")
+                    zip.Extract_Zip_EDOKA_Doc_Retrival(vollerPfad, jobnr, My.Settings.Temp_Folder & "\dr\" & jobnr, filename & "_done")
 
                 End If
 
-                d.Update_Jobstatus(fileondb, 2)
-                d.Save_ZipFile_Edoka_doc_Retrival(fileondb, xyz.ZipFileName)
-                Delete_tempFiles(fileondb, xyz.ZipFileName, True)
+                db.Update_Jobstatus(jobnr, 2)
+                db.Save_ZipFile_Edoka_doc_Retrival(jobnr, zip.ZipFileName)
+                Delete_tempFiles(jobnr, zip.ZipFileName, True)
                 ' Only this branch also removes the returned archive and the renamed marker file.
                 File.Delete(vollerPfad)
                 File.Delete(filename & "_done")
                 Exit Sub
             End If
         Else
-            d.Update_Jobstatus(fileondb, 8)
+            db.Update_Jobstatus(jobnr, 8)
         End If
 
     End Sub
