@@ -76,7 +76,7 @@ Public Class Service1
     End Sub
     Sub Verarbeiten()
         Dim verarbeitung As New clsVerarbeitung
-        verarbeitung.Dossiers_Abarbeteiten()
+        verarbeitung.Dossiers_Abarbeiten()
         verarbeitung.Pendente_EDOKA_Doc_Retrival_Jobs()
     End Sub
 

@@ -78,7 +78,7 @@ Public Class ZipClass
 
                 newname = ""
                 iStart = line.IndexOf("[-o ") + 3
-                laenge = line.IndexOf("] [-a]") - 0 - iStart
+                laenge = line.IndexOf("] [-a]") - iStart
                 oldrename = line.Substring(iStart, laenge)
                 If Not IsPlainFileName(oldrename) Then
                     Throw New ArgumentException("Ungültiger Dateiname: " & oldrename)
@@ -144,7 +144,7 @@ Public Class ZipClass
                 Dim oldrename As String
 
                 iStart = line.IndexOf("[-o ") + 3
-                laenge = line.IndexOf("] [-a]") - 0 - iStart
+                laenge = line.IndexOf("] [-a]") - iStart
                 oldrename = line.Substring(iStart, laenge)
                 oldrename = Trim(oldrename)
                 If Not IsPlainFileName(oldrename) Then
@@ -160,7 +160,6 @@ Public Class ZipClass
                     End If
                 Next
                 dtDokBez = DBAccess.Get_Dokumentbezeichnung(dokumentid)
-                Dim rename1 = System.IO.Path.GetFileNameWithoutExtension(retfilename)
 
                 If dtDokBez.Rows.Count = 0 Then
                     Rename(Filename, Directory & "\" & oldrename & "_" & oldrename & ".pdf")
@@ -214,8 +213,7 @@ Public Class ZipClass
         Dim DBAccess As New clsDBZugriffe
         Dim Filename As String
         Dim Directory1 As String = filepath
-        Dim dtDokbez As New DataTable
-        dtDokbez = DBAccess.Get_DokumentIDs_from_Job(Jobnr)
+        Dim dtDokbez As DataTable = DBAccess.Get_DokumentIDs_from_Job(Jobnr)
         FileOpen(1, retfilename, OpenMode.Input)
 
         While Not EOF(1)
@@ -235,7 +233,7 @@ Public Class ZipClass
                 Dim oldrename As String
 
                 iStart = line.IndexOf("[-o ") + 3
-                laenge = line.IndexOf("] [-a]") - 0 - iStart
+                laenge = line.IndexOf("] [-a]") - iStart
                 oldrename = line.Substring(iStart, laenge)
                 oldrename = Trim(oldrename)
 
@@ -262,8 +260,7 @@ Public Class ZipClass
                         End Try
                         newname = newname + rowdok("partnernr").ToString + "_" + rowdok("Bezeichnung") + "_" + rowdok("Dokumentid") + ".pdf"
                     Else
-                        Dim db1 As New clsDBZugriffe
-                        If db1.get_colddokumentid(rowdok("dokumentid"), 0) = dokumentid Then
+                        If DBAccess.get_colddokumentid(rowdok("dokumentid"), 0) = dokumentid Then
                             newname = rowdok("partnernr").ToString + "_" + rowdok("Bezeichnung") + "_" + rowdok("Dokumentid") + ".pdf"
                         End If
                     End If

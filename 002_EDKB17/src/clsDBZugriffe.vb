@@ -26,7 +26,6 @@ Public Class clsDBZugriffe
 
     Public Function Get_Pendente_Dossiers() As Boolean
         Dim cmdtoexecute As New SqlCommand
-        Dim dtb_docs As New Data.DataTable
         Dim da As New SqlDataAdapter(cmdtoexecute)
         With cmdtoexecute
             .CommandText = "dbo.sp_elektr_dossier"
@@ -52,15 +51,12 @@ Public Class clsDBZugriffe
             Finally
                 .Dispose()
                 da.Dispose()
-                dtb_docs.Dispose()
             End Try
         End With
 
     End Function
     Public Function Set_Status_Dokumente_angefordert(dossiernr As Integer) As Boolean
         Dim cmdtoexecute As New SqlCommand
-        Dim dtb_docs As New Data.DataTable
-        Dim da As New SqlDataAdapter(cmdtoexecute)
 
         With cmdtoexecute
             .CommandText = "dbo.sp_elektr_dossier"
@@ -79,15 +75,11 @@ Public Class clsDBZugriffe
             Finally
                 .Connection.Close()
                 .Dispose()
-                da.Dispose()
-                dtb_docs.Dispose()
             End Try
         End With
     End Function
     Public Function Set_Status_In_Bearbeitung(dossiernr As Integer) As Boolean
         Dim cmdtoexecute As New SqlCommand
-        Dim dtb_docs As New Data.DataTable
-        Dim da As New SqlDataAdapter(cmdtoexecute)
 
         With cmdtoexecute
             .CommandText = "dbo.sp_elektr_dossier"
@@ -107,15 +99,11 @@ Public Class clsDBZugriffe
             Finally
                 .Connection.Close()
                 .Dispose()
-                da.Dispose()
-                dtb_docs.Dispose()
             End Try
         End With
     End Function
     Public Function Set_Status_Erfolgreich(dossiernr As Integer) As Boolean
         Dim cmdtoexecute As New SqlCommand
-        Dim dtb_docs As New Data.DataTable
-        Dim da As New SqlDataAdapter(cmdtoexecute)
 
         With cmdtoexecute
             .CommandText = "dbo.sp_elektr_dossier"
@@ -134,15 +122,11 @@ Public Class clsDBZugriffe
             Finally
                 .Connection.Close()
                 .Dispose()
-                da.Dispose()
-                dtb_docs.Dispose()
             End Try
         End With
     End Function
     Public Function Set_Status_Failed(dossiernr As Integer) As Boolean
         Dim cmdtoexecute As New SqlCommand
-        Dim dtb_docs As New Data.DataTable
-        Dim da As New SqlDataAdapter(cmdtoexecute)
 
         With cmdtoexecute
             .CommandText = "dbo.sp_elektr_dossier"
@@ -162,8 +146,6 @@ Public Class clsDBZugriffe
             Finally
                 .Connection.Close()
                 .Dispose()
-                da.Dispose()
-                dtb_docs.Dispose()
             End Try
         End With
     End Function
@@ -181,11 +163,7 @@ Public Class clsDBZugriffe
             .Parameters.Add(New SqlClient.SqlParameter("@param1", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, dokumentid))
             Try
                 da.Fill(dtb_docs)
-                Try
-                    Return dtb_docs
-                Catch
-                    Return Nothing
-                End Try
+                Return dtb_docs
             Catch ex As Exception 'if error occurs
                 Return Nothing
             Finally
@@ -233,7 +211,7 @@ Public Class clsDBZugriffe
     ''' Writes the blob from column 1 of the doks row to Temp_Folder\dokumentname. The return type
     ''' is String, so callers receive "True" or "False".
     ''' </summary>
-    Public Function get_dokumnet_from_db(Dokumentid As String, dokumentname As String) As String
+    Public Function get_dokument_from_db(Dokumentid As String, dokumentname As String) As String
 
         Dim dokumenttemp As String
         Dim objConnection As SqlClient.SqlConnection
@@ -342,18 +320,14 @@ Public Class clsDBZugriffe
 
     Public Function Get_Pendente_Jobs()
 
-        Dim result As Object = Exec_sp_edoka_dok_retrival(11)
-
-
-        Return result
+        Return Exec_sp_edoka_dok_retrival(11)
     End Function
 
     Public Function Get_DokumentIDs_from_Job(Jobnr As String)
-        Dim result As Object = Exec_sp_edoka_dok_retrival(12, Jobnr)
-        Return result
+        Return Exec_sp_edoka_dok_retrival(12, Jobnr)
     End Function
     Public Function Update_Jobstatus(Jobnr As String, Status As String)
-        Dim result As Object = Exec_sp_edoka_dok_retrival(4, Jobnr, Status)
+        Exec_sp_edoka_dok_retrival(4, Jobnr, Status)
     End Function
     Public Function Exec_sp_edoka_dok_retrival(fnkt As Integer, Optional ByVal param1 As String = "", Optional ByVal param2 As String = "", Optional ByVal param3 As String = "", Optional ByVal param4 As String = "", Optional ByVal param5 As String = "", Optional ByVal param6 As String = "", Optional ByVal param7 As String = "", Optional ByVal param8 As String = "", Optional ByVal param9 As String = "")
         Dim cmdtoexecute As SqlCommand = New SqlCommand
@@ -430,7 +404,7 @@ Public Class clsDBZugriffe
                 ' for update, the changed/edited field values are written to the corresponding columns of the record which were filled be data
                 Dim rowNew As DataRow
                 rowNew = dsTemp.Tables(0).Rows(0)
-                rowNew(4) = (aoBytes)
+                rowNew(4) = aoBytes
                 objDataAdapter.Update(dsTemp, "docs")
             End If
         Catch e As Exception

@@ -7,7 +7,7 @@ Public Class ClsParameters
     Private m_Journale_Connection As String
     Private m_temp_folder As String
     Private m_timerintervall As Integer
-    Private m_zipfilder As String
+    Private m_zipfolder As String
 
     Public Sub New()
 
@@ -47,10 +47,10 @@ Public Class ClsParameters
     End Property
     Public Property ZipFolder() As String
         Get
-            Return m_zipfilder
+            Return m_zipfolder
         End Get
         Set(value As String)
-            m_zipfilder = value
+            m_zipfolder = value
         End Set
     End Property
 

@@ -22,11 +22,9 @@ Public Class clsVerarbeitung
     Dim owriter As IO.StreamWriter = Nothing
 
 
-    Sub Dossiers_Abarbeteiten()
+    Sub Dossiers_Abarbeiten()
         Dim Files_for_ZipFile As New Collection
         Dim DossierNr As Integer
-        Files_for_ZipFile = Nothing
-        Files_for_ZipFile = New Collection
 
         dbzugriff.Get_Pendente_Dossiers()         'alle Pendenten Dossiers lesen
 
@@ -81,7 +79,7 @@ Public Class clsVerarbeitung
                         ' Any failure in export or conversion is logged and skips this document;
                         ' the dossier continues.
                         Try
-                            dbzugriff.get_dokumnet_from_db(Dosrow("Dokumentid"), Dosrow("Dokumentname"))
+                            dbzugriff.get_dokument_from_db(Dosrow("Dokumentid"), Dosrow("Dokumentname"))
                             If UCase(IO.Path.GetExtension(params.Temp_Folder + "\" + Dosrow("Dokumentname"))) = ".PDF" Then
                                 Files_for_ZipFile.Add(Dosrow("Dokumentname"))
                             ElseIf UCase(IO.Path.GetExtension(params.Temp_Folder + "\" + Dosrow("Dokumentname"))) = ".DOC" Or
@@ -175,10 +173,9 @@ Public Class clsVerarbeitung
             Dim idx2 As Integer = Line.IndexOf("] [-o") - 2 - idx1
             Dim dokumentid As String = Line.Substring(idx1, idx2)
 
-            Dim dbzugriff As New clsDBZugriffe
             ' Takes the text after "[-o" up to "] [-a]" as the base name of the faked document.
             idx1 = Line.IndexOf("[-o ") + 3
-            idx2 = Line.IndexOf("] [-a]") - 0 - idx1
+            idx2 = Line.IndexOf("] [-a]") - idx1
 
             Dim filename As String = Line.Substring(idx1, idx2)
             ' File.Copy without overwrite throws if the copy exists, so each copy is deleted right
@@ -339,9 +336,8 @@ Public Class clsVerarbeitung
     End Sub
     Public Sub Pendente_EDOKA_Doc_Retrival_Jobs()
         Dim db As New clsDBZugriffe
-        Dim jobs As New DataTable
-        Dim files As New DataTable
-        jobs = db.Get_Pendente_Jobs
+        Dim jobs As DataTable = db.Get_Pendente_Jobs
+        Dim files As DataTable
         For Each r As DataRow In jobs.Rows
             Set_Cold_Param_Filename(r)
             files = db.Get_DokumentIDs_from_Job(r(0))

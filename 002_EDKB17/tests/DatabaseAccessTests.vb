@@ -10,10 +10,10 @@ Public Class DatabaseAccessTests
 
             ' A larger file of the same name from an earlier run is overwritten, not patched.
             File.WriteAllBytes(Path.Combine(env.TempFolder, "Vertrag.pdf"), New Byte(9999) {})
-            Assert.Equal("True", db.get_dokumnet_from_db("DOK-1001-1", "Vertrag.pdf"))
+            Assert.Equal("True", db.get_dokument_from_db("DOK-1001-1", "Vertrag.pdf"))
             Dim stored As Byte() = env.Rows("doks").Cast(Of DataRow)().Single(Function(r) r("dokumentid") = "DOK-1001-1")("dokument")
             Assert.Equal(stored, File.ReadAllBytes(Path.Combine(env.TempFolder, "Vertrag.pdf")))
-            Assert.Equal("False", db.get_dokumnet_from_db("DOK-UNBEKANNT", "Unbekannt.pdf"))
+            Assert.Equal("False", db.get_dokument_from_db("DOK-UNBEKANNT", "Unbekannt.pdf"))
 
             Dim zip As String = Path.Combine(env.TempFolder, "antwort.zip")
             File.WriteAllBytes(zip, {80, 75, 5, 6, 1, 2, 3})

@@ -9,7 +9,7 @@ Public Class TimerJobTests
         Using env As New TestEnvironment
             env.StartService()
 
-            Call New clsVerarbeitung().Dossiers_Abarbeteiten()
+            Call New clsVerarbeitung().Dossiers_Abarbeiten()
 
             ' 1000: only a document from the database, so nothing is requested: erfolgreich.
             Assert.Equal({"OFFERTE.PDF"}, TestEnvironment.ZipEntries(File.ReadAllBytes(Directory.GetFiles(env.ZipFolder, "1000_*.zip").Single())))
