@@ -61,7 +61,7 @@ public class Database
         }
     }
 
-    Table T(string name) => tables.TryGetValue(name.Trim('[', ']'), out Table t) ? t
+    Table GetTable(string name) => tables.TryGetValue(name.Trim('[', ']'), out Table t) ? t
         : throw new InvalidOperationException("Invalid object name '" + name + "'");
 
     static object FromJson(Column column, JsonNode node)
@@ -148,7 +148,7 @@ public class Database
 
     Result ElektrDossier(int fnkt, string param1)
     {
-        Table dossiers = T("Elektr_Dossier"), documents = T("Elektr_Dossier_Dokument");
+        Table dossiers = GetTable("Elektr_Dossier"), documents = GetTable("Elektr_Dossier_Dokument");
         switch (fnkt)
         {
             case 1:
@@ -168,7 +168,7 @@ public class Database
                 return result;
             case 12:
                 // The parameter lines carry the document id, or for a document in the archive its archive id.
-                Table archive = T("Dokument");
+                Table archive = GetTable("Dokument");
                 var archived = archive.Rows.Where(a => (string)archive.Get(a, "colddokumentid") == param1)
                     .Select(a => (string)archive.Get(a, "dokumentid")).ToList();
                 var named = documents.Rows.Where(r => (string)documents.Get(r, "dokumentid") == param1 || archived.Contains((string)documents.Get(r, "dokumentid")));
@@ -181,7 +181,7 @@ public class Database
     Result ColdDokumentId(Dictionary<string, object> p)
     {
         string id = Convert.ToString(p["@dokumentid"]);
-        Table doks = T("doks"), archive = T("Dokument");
+        Table doks = GetTable("doks"), archive = GetTable("Dokument");
         if (doks.Rows.Any(r => (string)doks.Get(r, "dokumentid") == id))
         {
             p["@colddokumentid"] = "Office";
@@ -199,7 +199,7 @@ public class Database
 
     Result DokRetrival(int fnkt, Dictionary<string, object> p)
     {
-        Table jobs = T("EDOKA_Doc_Retrival_Job"), documents = T("EDOKA_Doc_Retrival_Dokument");
+        Table jobs = GetTable("EDOKA_Doc_Retrival_Job"), documents = GetTable("EDOKA_Doc_Retrival_Dokument");
         string param1 = Convert.ToString(p["@param1"]);
         switch (fnkt)
         {
@@ -346,7 +346,7 @@ public class Database
                     if (p.At("TOP")) { p.Next(); top = int.Parse(p.Next()); }
                     p.Expect("*");
                     p.Expect("FROM");
-                    Table table = T(p.Name());
+                    Table table = GetTable(p.Name());
                     var where = p.At("WHERE") ? (p.Next() == null ? null : p.Condition(table)) : (row => true);
                     var rows = schemaOnly ? new List<object[]>() : table.Rows.Where(where).Take(top).ToList();
                     return new Result { Table = table, Rows = rows };
@@ -354,7 +354,7 @@ public class Database
                 case "INSERT":
                 {
                     if (p.At("INTO")) p.Next();
-                    Table table = T(p.Name());
+                    Table table = GetTable(p.Name());
                     var columns = new List<string>();
                     p.Expect("(");
                     do { columns.Add(p.Name()); } while (p.Next() == ",");
@@ -372,7 +372,7 @@ public class Database
                 }
                 case "UPDATE":
                 {
-                    Table table = T(p.Name());
+                    Table table = GetTable(p.Name());
                     p.Expect("SET");
                     var sets = new List<(int, object)>();
                     do
