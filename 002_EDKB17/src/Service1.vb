@@ -195,19 +195,16 @@ Public Class Service1
         ' The offset 11 is the length of "NRDOC00 = '". The id ends 3 characters before "] [-o".
         ' If a marker is missing, IndexOf returns -1 and Left throws on the negative length.
         Dim pos As Integer = work_String.IndexOf("NRDOC00 = '")
-        Dim workstring1 = (Right(work_String, (Len(work_String) - (pos + 11))))
+        Dim workstring1 = Right(work_String, Len(work_String) - (pos + 11))
         Dim pos1 As Integer = workstring1.IndexOf("] [-o")
-        Dim workstring2 = (Left(workstring1, pos1 - 3))
-        documentid = workstring2
+        documentid = Left(workstring1, pos1 - 3)
 
-        work_String = idata
         ' The offset 6 is the length of "] [-o ". The file name part ends 1 character before "]
         ' [-a]".
         pos = work_String.IndexOf("] [-o ")
-        Dim workstring3 = (Right(work_String, (Len(work_String) - (pos + 6))))
+        Dim workstring3 = Right(work_String, Len(work_String) - (pos + 6))
         Dim pos2 As Integer = workstring3.IndexOf("] [-a]")
-        Dim workstring4 = (Left(workstring3, pos2 - 1))
-        filenamepart = workstring4
+        filenamepart = Left(workstring3, pos2 - 1)
 
     End Sub
 
