@@ -18,7 +18,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 	/// <summary>
 	/// Derived Drawing Context.
 	/// </summary>
-	class PDFDrawingContext : DocumentLayouter
+	internal partial class PDFDrawingContext : DocumentLayouter
 	{
 		#region Properties
 		/// <summary>
