@@ -45,7 +45,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             PointF point1 = new PointF();
             PointF point2 = new PointF();
            
-            ConstrucBasetLine(isFromBeginArrow, points[0], linePoints, ref point1, ref point2);
+            ConstructBaseLine(isFromBeginArrow, points[0], linePoints, ref point1, ref point2);
             double angle = FindAngleToLeftAndRightHeadPoint(shape, point1, point2,isFromBeginArrow);
             float end_x = 0;
             float end_y = 0;
@@ -60,7 +60,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
         /// The far end of the line is linePoints[1] for a begin arrow and linePoints[0] for an end
         /// arrow. The near end is always the given point.
         /// </summary>
-        private void ConstrucBasetLine(bool isFromBeginArrow, PointF points, PointF[] linePoints, ref PointF point1, ref PointF point2)
+        private void ConstructBaseLine(bool isFromBeginArrow, PointF points, PointF[] linePoints, ref PointF point1, ref PointF point2)
         {
 
             if (isFromBeginArrow)

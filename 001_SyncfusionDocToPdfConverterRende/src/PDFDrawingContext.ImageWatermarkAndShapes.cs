@@ -294,9 +294,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             point2.X = (point2.X + pen.Width * 2);
             points[0] = point1;
             points[1] = point2;
-            PdfPath path1 = new PdfPath();
-            path1.AddLines(points);
-            PDFGraphics.DrawPath(pen, path1);
+            PdfPath secondPath = new PdfPath();
+            secondPath.AddLines(points);
+            PDFGraphics.DrawPath(pen, secondPath);
         }
 
         /// <summary>

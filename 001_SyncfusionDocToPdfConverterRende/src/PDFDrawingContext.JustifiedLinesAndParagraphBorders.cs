@@ -145,25 +145,25 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 // matching the size used for the main text.
                 Font embossFont = !isNormal ? new Font(charFormat.FontName, charFormat.FontSize / DEF_SCRIPT_FACTOR, charFormat.Font.Style) : charFormat.Font;
                 PdfFont embossPdfFont = new PdfTrueTypeFont(embossFont);
-                PdfBrush brush1 = new PdfSolidBrush(Color.Gray);
+                PdfBrush shadowBrush = new PdfSolidBrush(Color.Gray);
                 PdfStringFormat format_emboss = new PdfStringFormat();
                 format_emboss.Alignment = strFormat.Alignment;
                 format_emboss.LineAlignment = strFormat.LineAlignment;
                 if (IsUnicode(text))
-                    PDFDrawString(text, embossPdfFont, brush1, bounds.X + DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y + DEF_EMBOSS_ENGRAVE_FACTOR, format_emboss);
+                    PDFDrawString(text, embossPdfFont, shadowBrush, bounds.X + DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y + DEF_EMBOSS_ENGRAVE_FACTOR, format_emboss);
                 else
-                    PDFGraphics.DrawString(text, embossPdfFont, brush1, new RectangleF(bounds.X + DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y + DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Width, bounds.Height), format_emboss, true);
+                    PDFGraphics.DrawString(text, embossPdfFont, shadowBrush, new RectangleF(bounds.X + DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y + DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Width, bounds.Height), format_emboss, true);
             }
             if (charFormat.Engrave)
             {
                 Font embossFont = !isNormal ? new Font(charFormat.FontName, charFormat.FontSize / DEF_SCRIPT_FACTOR, charFormat.Font.Style) : charFormat.Font;
                 PdfFont embossPdfFont = new PdfTrueTypeFont(embossFont);
-                PdfBrush brush1 = new PdfSolidBrush(Color.Gray);
+                PdfBrush shadowBrush = new PdfSolidBrush(Color.Gray);
                 PdfStringFormat format_emboss = PDFGraphics.ConvertFormat(strFormat);
                 if (IsUnicode(text))
-                    PDFDrawString(text, embossPdfFont, brush1, bounds.X - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y - DEF_EMBOSS_ENGRAVE_FACTOR, format_emboss);
+                    PDFDrawString(text, embossPdfFont, shadowBrush, bounds.X - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y - DEF_EMBOSS_ENGRAVE_FACTOR, format_emboss);
                 else
-                    PDFGraphics.DrawString(text, embossPdfFont, brush1, new RectangleF(bounds.X - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Width, bounds.Height), format_emboss, true);
+                    PDFGraphics.DrawString(text, embossPdfFont, shadowBrush, new RectangleF(bounds.X - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Y - DEF_EMBOSS_ENGRAVE_FACTOR, bounds.Width, bounds.Height), format_emboss, true);
             }
             SizeF textsize = new SizeF();
             if(isUnicodeFont)
@@ -182,10 +182,10 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 ltWidget.SubWidth += sub;
                 ltWidget.WordSpace = ltWidget.Spaces != 0 ? Convert.ToSingle(ltWidget.SubWidth / ltWidget.Spaces) : 0;
             }
-            StringFormat strFormat1 = new StringFormat(StringFormat.GenericTypographic);
+            StringFormat typographicFormat = new StringFormat(StringFormat.GenericTypographic);
             strFormat.FormatFlags &= ~StringFormatFlags.LineLimit;
-            strFormat1.FormatFlags |= StringFormatFlags.MeasureTrailingSpaces;
-            strFormat1.FormatFlags |= StringFormatFlags.NoClip;
+            typographicFormat.FormatFlags |= StringFormatFlags.MeasureTrailingSpaces;
+            typographicFormat.FormatFlags |= StringFormatFlags.NoClip;
             string textwithoutspace = text.Replace(" ", string.Empty);
             float xWidth = 0;
             if(isUnicodeFont)
@@ -239,7 +239,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     strTokens[i] = strTokens[i].ToUpper();
                 if (IsUnicode(strTokens[i]))
                 {
-                    DrawChineseText(strTokens[i], charFormat, localFont, brush, new RectangleF(bounds.X, bounds.Y, textWidth, bounds.Height), strFormat1);
+                    DrawChineseText(strTokens[i], charFormat, localFont, brush, new RectangleF(bounds.X, bounds.Y, textWidth, bounds.Height), typographicFormat);
                     isFontChanged = true;
                 }
                 else
@@ -270,7 +270,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                         }
                     }
                     if (charFormat.SmallCaps)
-                        DrawSmallCapString(strTokens[i], charFormat, new RectangleF(bounds.X, bounds.Y, textWidth, bounds.Height), newFont, strFormat1, brush, false);
+                        DrawSmallCapString(strTokens[i], charFormat, new RectangleF(bounds.X, bounds.Y, textWidth, bounds.Height), newFont, typographicFormat, brush, false);
                     else
                     {
                         Font localNormalFont = !isNormal ? new Font(newFont.Name, newFont.Size / DEF_SCRIPT_FACTOR, newFont.Style) : newFont;
@@ -278,10 +278,10 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                             DrawStringBasedOnCharSpacing(localNormalFont, brush, new RectangleF(bounds.X, bounds.Y, textWidth, bounds.Height), strTokens[i], strFormat, charFormat);
                         else
                         {
-                            PdfFont pdfFont1 = new PdfTrueTypeFont(localNormalFont);
-                            PdfBrush brush2 = new PdfSolidBrush(textColor);
-                            PdfStringFormat format_normal = PDFGraphics.ConvertFormat(strFormat1);
-                            PDFGraphics.DrawString(strTokens[i], pdfFont1, brush2, new RectangleF(bounds.X, bounds.Y, textWidth, bounds.Height), format_normal, true);
+                            PdfFont pdfFont = new PdfTrueTypeFont(localNormalFont);
+                            PdfBrush pdfBrush = new PdfSolidBrush(textColor);
+                            PdfStringFormat format_normal = PDFGraphics.ConvertFormat(typographicFormat);
+                            PDFGraphics.DrawString(strTokens[i], pdfFont, pdfBrush, new RectangleF(bounds.X, bounds.Y, textWidth, bounds.Height), format_normal, true);
                         }
                     }
                 }
@@ -304,10 +304,10 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     float behindThewordwidth = MeasureString(under, underlinedfont, strFormat).Width;
                     Font localNormalFont = !isNormal ? new Font(underlinedfont.Name, underlinedfont.Size / DEF_SCRIPT_FACTOR, underlinedfont.Style) : underlinedfont;
                     //localFont is used for Unicode support
-                    PdfFont pdfFont1 = new PdfTrueTypeFont(localFont);
-                    PdfBrush brush2 = new PdfSolidBrush(GetTextColor(charFormat));
+                    PdfFont pdfFont = new PdfTrueTypeFont(localFont);
+                    PdfBrush pdfBrush = new PdfSolidBrush(GetTextColor(charFormat));
                     PdfStringFormat format_normal = PDFGraphics.ConvertFormat(strFormat);
-                    PDFGraphics.DrawString(under, pdfFont1, brush2, new RectangleF(bounds.X + textWidth, bounds.Y, behindThewordwidth, bounds.Height), format_normal, true);
+                    PDFGraphics.DrawString(under, pdfFont, pdfBrush, new RectangleF(bounds.X + textWidth, bounds.Y, behindThewordwidth, bounds.Height), format_normal, true);
                 }
                 // A space is drawn across each gap except on the last line and after the last
                 // word. It keeps text selection and extraction word-separated.
@@ -315,9 +315,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 {
                     RectangleF spaceBounds = new RectangleF(bounds.X + textWidth, bounds.Y, charSpace + ltWidget.WordSpace, bounds.Height);
                     Font localNormalFont = !isNormal ? new Font(underlinedfont.Name, underlinedfont.Size / DEF_SCRIPT_FACTOR, underlinedfont.Style) : underlinedfont;
-                    PdfFont pdfFont1 = new PdfTrueTypeFont(localFont); //Here localFont is used for unicode support.
-                    PdfBrush brush2 = new PdfSolidBrush(GetTextColor(charFormat));
-                    PDFGraphics.DrawString(" ", pdfFont1, brush2, spaceBounds);
+                    PdfFont pdfFont = new PdfTrueTypeFont(localFont); //Here localFont is used for unicode support.
+                    PdfBrush pdfBrush = new PdfSolidBrush(GetTextColor(charFormat));
+                    PDFGraphics.DrawString(" ", pdfFont, pdfBrush, spaceBounds);
                     // This advance uses WordSpace divided by the factor, while spaceBounds above
                     // uses WordSpace unscaled.
                     float xval = textWidth + (ltWidget.WordSpace/factor) + charSpace;
@@ -506,13 +506,12 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     // joins that group.
                     if (Math.Round(bound.Y, 2) != Math.Round(ltWidget.ChildWidgets[0].Bounds.Y, 2))
                     {
-                        float prviousSpace = 0;
+                        float previousSpace = 0;
                         if (prevParaBorders != null)
-                            prviousSpace = prevParaBorders.Horizontal.GetLineWidth() + prevParaBorders.Horizontal.Space;
-                        RectangleF bound1 = ltWidget.ChildWidgets[0].Bounds;
-                        currentBounds.Y = bound1.Y - (paraInfo.SkipTopBorder ? (paraInfo.SkipHorizonatalBorder ? 0 : prviousSpace) : paraFormat.Borders.Top.GetLineWidth() + paraFormat.Borders.Top.Space);
-                        RectangleF bound2 = ltWidget.Bounds;
-                            currentBounds.Height = bound2.Bottom - currentBounds.Y;
+                            previousSpace = prevParaBorders.Horizontal.GetLineWidth() + prevParaBorders.Horizontal.Space;
+                        RectangleF firstLineBounds = ltWidget.ChildWidgets[0].Bounds;
+                        currentBounds.Y = firstLineBounds.Y - (paraInfo.SkipTopBorder ? (paraInfo.SkipHorizonatalBorder ? 0 : previousSpace) : paraFormat.Borders.Top.GetLineWidth() + paraFormat.Borders.Top.Space);
+                        currentBounds.Height = bound.Bottom - currentBounds.Y;
                         isShiftBounds = true;
                     }
                 }

@@ -306,8 +306,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     {
                         for (int i = 1; i < ((ltWidget.ChildWidgets[0] as LayoutedWidget).ChildWidgets as List<LayoutedWidget>).Count; i++)
                         {
-                            IWidget cWidget1 = ((ltWidget.ChildWidgets[0] as LayoutedWidget).ChildWidgets as List<LayoutedWidget>)[i].Widget;
-                            if ((cWidget1 is WTextRange || cWidget1 is SplitStringWidget || cWidget1 is WPicture || cWidget1 is Shape || cWidget1 is WTextBox || cWidget1 is WChart) && (cWidget1 as ParagraphItem).GetTextWrappingStyle() == TextWrappingStyle.Inline)
+                            IWidget followingWidget = ((ltWidget.ChildWidgets[0] as LayoutedWidget).ChildWidgets as List<LayoutedWidget>)[i].Widget;
+                            if ((followingWidget is WTextRange || followingWidget is SplitStringWidget || followingWidget is WPicture || followingWidget is Shape || followingWidget is WTextBox || followingWidget is WChart) && (followingWidget as ParagraphItem).GetTextWrappingStyle() == TextWrappingStyle.Inline)
                             {
                                 xPosition = !(paragraph.ParagraphFormat.Bidi) ? ((ltWidget.ChildWidgets[0] as LayoutedWidget).ChildWidgets as List<LayoutedWidget>)[i].Bounds.X + value : ((ltWidget.ChildWidgets[0] as LayoutedWidget).ChildWidgets as List<LayoutedWidget>)[i].Bounds.Right + (value - size.Width);
                                 break;

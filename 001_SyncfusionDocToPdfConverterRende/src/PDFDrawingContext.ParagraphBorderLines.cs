@@ -457,7 +457,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 
         /// <summary>
         /// At a same-style side the line ends are trimmed like a top border. Next to a different
-        /// side border, they start after that border's GetLeftRightLineWidht distance. With no side
+        /// side border, they start after that border's GetLeftRightLineWidth distance. With no side
         /// border, they run from start to end.
         /// </summary>
         private void DrawDoubleLineBetweenBorder(Border betweenBorder, PointF start, PointF end, bool isLeftBorderSame,
@@ -476,11 +476,11 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             if (isLeftBorderSame)
                 first = new PointF(first.X + lineWidths[0] + lineWidths[1], first.Y);
             else if (leftLineWidths != null)
-                first = new PointF(first.X + GetLeftRightLineWidht(leftLineWidths, true), first.Y);
+                first = new PointF(first.X + GetLeftRightLineWidth(leftLineWidths, true), first.Y);
             if (isRightBorderSame)
                 second = new PointF(second.X - (lineWidths[1] + lineWidths[2]), second.Y);
             else if (rightLineWidths != null)
-                second = new PointF(second.X - GetLeftRightLineWidht(rightLineWidths, false), second.Y);
+                second = new PointF(second.X - GetLeftRightLineWidth(rightLineWidths, false), second.Y);
             this.PDFGraphics.DrawLine(firstPen, first, second);
 
             PdfPen pen = GetPen(betweenBorder.BorderType, lineWidths[2], betweenBorder.Color);
@@ -489,11 +489,11 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             if (isLeftBorderSame)
                 first = new PointF(first.X + lineWidths[0] + lineWidths[1], first.Y);
             else if (leftLineWidths != null)
-                first = new PointF(first.X + GetLeftRightLineWidht(leftLineWidths, true), first.Y);
+                first = new PointF(first.X + GetLeftRightLineWidth(leftLineWidths, true), first.Y);
             if (isRightBorderSame)
                 second = new PointF(second.X - (lineWidths[1] + lineWidths[2]), second.Y);
             else if (rightLineWidths != null)
-                second = new PointF(second.X - GetLeftRightLineWidht(rightLineWidths, false), second.Y);
+                second = new PointF(second.X - GetLeftRightLineWidth(rightLineWidths, false), second.Y);
             this.PDFGraphics.DrawLine(pen, first, second);
                         
             // Each overlapping end gets a vertical stroke drawn with the first line's pen,
@@ -533,11 +533,11 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 first = new PointF(first.X + lineWidths[0] + lineWidths[1] + lineWidths[2] + lineWidths[3],
                     first.Y);
             else if (leftLineWidths != null)
-                first = new PointF(first.X + GetLeftRightLineWidht(leftLineWidths, true), first.Y);
+                first = new PointF(first.X + GetLeftRightLineWidth(leftLineWidths, true), first.Y);
             if (isRightBorderSame)
                 second = new PointF(second.X - (lineWidths[1] + lineWidths[2] + lineWidths[3] + lineWidths[4]), second.Y);
             else if (rightLineWidths != null)
-                second = new PointF(second.X - GetLeftRightLineWidht(rightLineWidths, false), second.Y);
+                second = new PointF(second.X - GetLeftRightLineWidth(rightLineWidths, false), second.Y);
             this.PDFGraphics.DrawLine(firstPen, first, second);
 
             PdfPen pen = GetPen(betweenBorder.BorderType, lineWidths[2], betweenBorder.Color);
@@ -550,13 +550,13 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             if (isLeftBorderSame)
                 first = new PointF(first.X + lineWidths[0] + lineWidths[1] + (isOverlapLeft?0:lineWidths[2] + lineWidths[3]), first.Y);
             else if (leftLineWidths != null)
-                first = new PointF(first.X + GetLeftRightLineWidht(leftLineWidths, true), first.Y);
+                first = new PointF(first.X + GetLeftRightLineWidth(leftLineWidths, true), first.Y);
             // When the right side both matches and overlaps, the trim is only lineWidths[3] +
             // lineWidths[4] instead of all four entries.
             if (isRightBorderSame)
                 second = new PointF(second.X - ((isOverlapRight ? 0 : lineWidths[1] + lineWidths[2]) + lineWidths[3] + lineWidths[4]), second.Y);
             else if (rightLineWidths != null)
-                second = new PointF(second.X - GetLeftRightLineWidht(rightLineWidths, false), second.Y);
+                second = new PointF(second.X - GetLeftRightLineWidth(rightLineWidths, false), second.Y);
             this.PDFGraphics.DrawLine(pen, first, second);
 
             pen = GetPen(betweenBorder.BorderType, lineWidths[4], betweenBorder.Color);
@@ -565,11 +565,11 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             if (isLeftBorderSame)
                 first = new PointF(first.X + lineWidths[0] + lineWidths[1] + lineWidths[2] + lineWidths[3], first.Y);
             else if (leftLineWidths != null)
-                first = new PointF(first.X + GetLeftRightLineWidht(leftLineWidths, true), first.Y);
+                first = new PointF(first.X + GetLeftRightLineWidth(leftLineWidths, true), first.Y);
             if (isRightBorderSame)
                 second = new PointF(second.X - (lineWidths[1] + lineWidths[2] + lineWidths[3] + lineWidths[4]), second.Y);
             else if (rightLineWidths != null)
-                second = new PointF(second.X - GetLeftRightLineWidht(rightLineWidths, false), second.Y);
+                second = new PointF(second.X - GetLeftRightLineWidth(rightLineWidths, false), second.Y);
             this.PDFGraphics.DrawLine(pen, first, second);
 
             // Each overlapping end gets two vertical strokes spanning the full five-entry
@@ -608,7 +608,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
         /// and 2.75 on the right. A single-entry array gives 0, so a single-line side border does
         /// not shorten the between border.
         /// </summary>
-        private float GetLeftRightLineWidht(float[] lineArray, bool isLeft)
+        private float GetLeftRightLineWidth(float[] lineArray, bool isLeft)
         {
             float lineWidth = 0;
             if (lineArray.Length > 4)

@@ -515,7 +515,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     return graphicsPath.GetVerticalScroll();
                 //HorizontalScroll
                 case AutoShapeType.HorizontalScroll:
-                    PdfPath[] path1 = graphicsPath.GetHorizontalScroll();
+                    PdfPath[] scrollPaths = graphicsPath.GetHorizontalScroll();
                     // Same fallback and gradient rule as SmileyFace, and each part is again filled
                     // before it is outlined.
                     fillColor = !shape.FillFormat.Color.IsEmpty ? shape.FillFormat.Color : !shape.FillFormat.ForeColor.IsEmpty ? shape.FillFormat.ForeColor : Color.Empty;
@@ -524,7 +524,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                         GradientStop gradientStop = shape.FillFormat.GradientFill.GradientStops[shape.FillFormat.GradientFill.GradientStops.Count - 1];
                         fillColor = gradientStop.Color;
                     }
-                    foreach (PdfPath path in path1)
+                    foreach (PdfPath path in scrollPaths)
                     {
                         if (fillColor != Color.Empty)
                         {

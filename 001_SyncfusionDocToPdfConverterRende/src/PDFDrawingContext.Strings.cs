@@ -135,13 +135,13 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             // 150.
             float height = (size.Height - size.Height * (fillRect.TopOffset + fillRect.BottomOffset) / 100);
             float width = (size.Width - size.Width * (fillRect.LeftOffset + fillRect.RightOffset) / 100);
-            // height1 is the size as a percentage of the remaining height. For 200 and 150 it is
+            // heightPercent is the size as a percentage of the remaining height. For 200 and 150 it is
             // about 133.3, so fitToHeight is about 266.7. A combined offset of 100 makes height
             // zero and this division non-finite.
-            float height1 = (size.Height * 100) / height;
-            float width1 = (size.Width * 100) / width;
-            float fitToWidth = (width1 * size.Width) / 100;
-            float fitToHeight = (height1 * size.Height) / 100;
+            float heightPercent = (size.Height * 100) / height;
+            float widthPercent = (size.Width * 100) / width;
+            float fitToWidth = (widthPercent * size.Width) / 100;
+            float fitToHeight = (heightPercent * size.Height) / 100;
 
             if (fillRect.LeftOffset < 0 && fillRect.RightOffset < 0)
             {

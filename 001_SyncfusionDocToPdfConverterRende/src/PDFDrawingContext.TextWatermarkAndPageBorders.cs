@@ -128,14 +128,14 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			        // The bitmap travels to the PDF as PNG through a memory stream. The stream and
 			        // bitmap are disposed before DrawImage, so this order relies on FromStream
 			        // having taken the image data already.
-			        MemoryStream stream1 = new MemoryStream();
-			        image.Save(stream1, System.Drawing.Imaging.ImageFormat.Png);
-			        PdfImage pdfTopHeader1 = PdfImage.FromStream(stream1);
-			        stream1.Dispose();
+			        MemoryStream imageStream = new MemoryStream();
+			        image.Save(imageStream, System.Drawing.Imaging.ImageFormat.Png);
+			        PdfImage watermarkImage = PdfImage.FromStream(imageStream);
+			        imageStream.Dispose();
 			        image.Dispose();
 					// The image is stretched to the int-truncated bounds, not drawn at its
 					// measured size.
-					this.PDFGraphics.DrawImage(pdfTopHeader1, new Rectangle((int)bounds.X, (int)bounds.Y, (int)bounds.Width, (int)bounds.Height));
+					this.PDFGraphics.DrawImage(watermarkImage, new Rectangle((int)bounds.X, (int)bounds.Y, (int)bounds.Width, (int)bounds.Height));
 			        this.PDFGraphics.Restore(graphicsState);
 		        }
 		        else
@@ -167,12 +167,12 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 				        this.PDFGraphics.TranslateTransform(-(3*width/4)/2, 50);
 				        bounds.Width = 3*bounds.Width/4;
 			        }
-			        MemoryStream stream1 = new MemoryStream();
-			        image.Save(stream1, System.Drawing.Imaging.ImageFormat.Png);
-			        PdfImage pdfTopHeader1 = PdfImage.FromStream(stream1);
-			        stream1.Dispose();
+			        MemoryStream imageStream = new MemoryStream();
+			        image.Save(imageStream, System.Drawing.Imaging.ImageFormat.Png);
+			        PdfImage watermarkImage = PdfImage.FromStream(imageStream);
+			        imageStream.Dispose();
 			        image.Dispose();
-			        this.PDFGraphics.DrawImage(pdfTopHeader1, new Rectangle((int)bounds.X, (int)bounds.Y, (int)bounds.Width, (int)bounds.Height));
+			        this.PDFGraphics.DrawImage(watermarkImage, new Rectangle((int)bounds.X, (int)bounds.Y, (int)bounds.Width, (int)bounds.Height));
 			        this.PDFGraphics.Restore(graphicsState);
 		        }
 	        }

@@ -56,18 +56,18 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 
             for (int i = 0, count = layoutedWidget.ChildWidgets.Count; i < count; i++)
             {
-                LayoutedWidget widget1 = layoutedWidget.ChildWidgets[i];
-                Entity entity1 = this.GetOwnerLayoutedWidget(widget1);
-                WParagraph paragraph = this.GetParagraphWidget(widget1);
-                WTableCell widget1Cell = this.GetCellWidget(widget1);
-                if (IsOverLappedShapeWidget(widget1))
+                LayoutedWidget childWidget = layoutedWidget.ChildWidgets[i];
+                Entity childEntity = this.GetOwnerLayoutedWidget(childWidget);
+                WParagraph paragraph = this.GetParagraphWidget(childWidget);
+                WTableCell childCell = this.GetCellWidget(childWidget);
+                if (IsOverLappedShapeWidget(childWidget))
                 {
-                    int orderIndex = this.GetOrderIndex(widget1.Widget);
+                    int orderIndex = this.GetOrderIndex(childWidget.Widget);
                     // Only the first widget found for an order index is kept; later duplicates are
                     // dropped from the tree and never queued.
                     if (!this.OverLappedShapeWidgets.ContainsKey(orderIndex))
                     {
-                        this.OverLappedShapeWidgets.Add(orderIndex, widget1);
+                        this.OverLappedShapeWidgets.Add(orderIndex, childWidget);
                     }
                     // Removing the current child means the next child shifts into slot i, so i and
                     // count are stepped back to avoid skipping it. The shape is drawn later from
@@ -76,7 +76,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     i--;
                     count--;
                 }
-                else if (widget1.IsBehindWidget(widget1.Widget))
+                else if (childWidget.IsBehindWidget(childWidget.Widget))
                 {
                     // While layouting, if the floating item is fully vertically overlaps with body
                     // and if any textbody item is placed after the floating item, it
@@ -88,38 +88,38 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     // Behind-text items are removed here and not drawn in this pass. Their layout
                     // info is cleared only when the caller asks for it.
                     if (isHaveToInitLayoutInfo)
-                        widget1.InitLayoutInfoAll();
+                        childWidget.InitLayoutInfoAll();
                     i--;
                     count--;
                 }
-                else if (entity1 is WTableRow)
+                else if (childEntity is WTableRow)
                 {
                     // Row children are drawn first, then the cell borders, so the borders paint
                     // over the cell content.
-                    this.Draw(widget1, isHaveToInitLayoutInfo);
-                    if (widget1Cell != null)
-                        this.DrawCellBorders(widget1Cell, widget1);
+                    this.Draw(childWidget, isHaveToInitLayoutInfo);
+                    if (childCell != null)
+                        this.DrawCellBorders(childCell, childWidget);
                 }
-                else if ((widget1Cell != null) && entity1 is WTableCell)
+                else if ((childCell != null) && childEntity is WTableCell)
                 {
                     // Cell bounds exclude the cell margins, so the clip is widened to include
                     // them. Vertical text cells use the top and bottom margins on the horizontal
                     // axis.
-                    Spacings sc = (widget1.Widget.LayoutInfo as CellLayoutInfo).Margins;
+                    Spacings sc = (childWidget.Widget.LayoutInfo as CellLayoutInfo).Margins;
 
                     RectangleF textBounds;
-                    if (widget1Cell.m_layoutInfo.IsVerticalText)
-                        textBounds = new RectangleF(widget1.Bounds.X - sc.Bottom, widget1.Bounds.Y,
-                            widget1.Bounds.Width + sc.Top + sc.Bottom, widget1.Bounds.Height);
+                    if (childCell.m_layoutInfo.IsVerticalText)
+                        textBounds = new RectangleF(childWidget.Bounds.X - sc.Bottom, childWidget.Bounds.Y,
+                            childWidget.Bounds.Width + sc.Top + sc.Bottom, childWidget.Bounds.Height);
                     else
-                        textBounds = new RectangleF(widget1.Bounds.X - sc.Left, widget1.Bounds.Y,
-                            widget1.Bounds.Width + sc.Left + sc.Right, widget1.Bounds.Height);
+                        textBounds = new RectangleF(childWidget.Bounds.X - sc.Left, childWidget.Bounds.Y,
+                            childWidget.Bounds.Width + sc.Left + sc.Right, childWidget.Bounds.Height);
 
                     // Captures the clip state before clipping so ResetClip can restore exactly the
                     // owner's clip after this cell.
                     bool isClipBoundsNeedToBeUpdated = this.IsClipBoundsNeedToBeUpdated;
                     RectangleF ownerClipBounds = this.PDFGraphics.ClipBounds;
-                    bool isSkipOwnerBounds = ((entity1 as WTableCell).OwnerRow.OwnerTable.OwnerTextBody is WTableCell && (entity1 as WTableCell).m_layoutInfo.IsVerticalText);
+                    bool isSkipOwnerBounds = ((childEntity as WTableCell).OwnerRow.OwnerTable.OwnerTextBody is WTableCell && (childEntity as WTableCell).m_layoutInfo.IsVerticalText);
                     this.SetClip(isClipBoundsNeedToBeUpdated, textBounds, ownerClipBounds, isSkipOwnerBounds);
                     if (this.PDFGraphics.ClipBounds.Width == 0)
                     {
@@ -131,16 +131,16 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     }
                     else
                     {
-                        this.Draw(widget1, isHaveToInitLayoutInfo);
+                        this.Draw(childWidget, isHaveToInitLayoutInfo);
                         this.ResetClip(isClipBoundsNeedToBeUpdated, ownerClipBounds);
                     }
                 }
-                else if (widget1 != null && paragraph != null && !paragraph.IsInCell && !(entity1 is WParagraph) &&
+                else if (childWidget != null && paragraph != null && !paragraph.IsInCell && !(childEntity is WParagraph) &&
                     paragraph.ParagraphFormat.IsFrame)
                 {
-                    RectangleF cellBounds = widget1.Bounds;
+                    RectangleF cellBounds = childWidget.Bounds;
                     WParagraphFormat paraformat = paragraph.ParagraphFormat;
-                    ParagraphLayoutInfo info = widget1.Widget.LayoutInfo as ParagraphLayoutInfo;
+                    ParagraphLayoutInfo info = childWidget.Widget.LayoutInfo as ParagraphLayoutInfo;
                     // A frame with no width and no height, or with no paragraph layout info, is
                     // drawn without clipping.
                     if (!cellBounds.IsEmpty && (paraformat.FrameHeight != 0 || paraformat.FrameWidth != 0) && info != null)
@@ -158,15 +158,15 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                         }
                         else
                         {
-                            this.Draw(widget1, isHaveToInitLayoutInfo);
+                            this.Draw(childWidget, isHaveToInitLayoutInfo);
                             this.ResetClip(isClipBoundsNeedToBeUpdated, ownerClipBounds);
                         }
                     }
                     else
-                        this.Draw(widget1, isHaveToInitLayoutInfo);
+                        this.Draw(childWidget, isHaveToInitLayoutInfo);
                 }
-                else if (widget1 != null)
-                    this.Draw(widget1, isHaveToInitLayoutInfo);
+                else if (childWidget != null)
+                    this.Draw(childWidget, isHaveToInitLayoutInfo);
             }
             // Text box bounds apply only while the text box's children are drawn and are cleared
             // afterwards.
@@ -261,7 +261,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             {
                 DrawParagraph(paragraph, ltWidget);
             }
-            else if (IsLinesInteresectWithFloatingItems(ltWidget, false))
+            else if (IsLinesIntersectWithFloatingItems(ltWidget, false))
             {
                 WParagraphFormat paraFormat = paragraph.ParagraphFormat;
                 bool IsBackColorEmpty = paraFormat.BackColor.IsEmpty;
@@ -275,7 +275,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
         /// </summary>
         /// <param name="ltWidget">The ltWidget.</param>
         /// <returns>Returns true if the line bounds intersects with any any floating items.</returns>
-        private bool IsLinesInteresectWithFloatingItems(LayoutedWidget ltWidget, bool isLineContainer)
+        private bool IsLinesIntersectWithFloatingItems(LayoutedWidget ltWidget, bool isLineContainer)
         {
             // The owner of a line widget is the line container whose children are checked.
             if (!isLineContainer)
@@ -338,10 +338,10 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             intersectingBoundsCollection.Clear();
         }
 
-        private List<RectangleF> GetBackGroundColorRenderingBounds(LayoutedWidget ltWidget, RectangleF remaingingBounds)
+        private List<RectangleF> GetBackGroundColorRenderingBounds(LayoutedWidget ltWidget, RectangleF remainingBounds)
         {
             // This is the widget's own list, not a copy, so the Clear below empties
-            // ltWidget.IntersectingBounds. After that, IsLinesInteresectWithFloatingItems no
+            // ltWidget.IntersectingBounds. After that, IsLinesIntersectWithFloatingItems no
             // longer reports this line.
             List<RectangleF> intersectingBoundsCollection = ltWidget.IntersectingBounds;
             List<RectangleF> characterBounds = new List<RectangleF>();
@@ -349,7 +349,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             {
                 RectangleF childItemBounds = GetInnerItemsRenderingBounds(ltWidget);
                 bool isNeedToFindFillColorRenderingBounds = true;
-                remaingingBounds = this.FindFillColorBounds(ref isNeedToFindFillColorRenderingBounds, childItemBounds, intersectingBoundsCollection, remaingingBounds);
+                remainingBounds = this.FindFillColorBounds(ref isNeedToFindFillColorRenderingBounds, childItemBounds, intersectingBoundsCollection, remainingBounds);
                 if (isNeedToFindFillColorRenderingBounds)
                 {
                     for (int i = 0; i < ltWidget.IntersectingBounds.Count; i++)
@@ -358,21 +358,21 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                         // Cuts the fill around each floating item. For example, a line from 0 to
                         // 500 with an item from 100 to 150 gives a piece from 0 to 100, and the
                         // remaining bounds become 150 to 500, width 350.
-                        if (remaingingBounds.X < intersectionBounds.X)
+                        if (remainingBounds.X < intersectionBounds.X)
                         {
-                            RectangleF leftShorterBounds = new RectangleF(remaingingBounds.X, remaingingBounds.Y, ltWidget.IntersectingBounds[i].X - remaingingBounds.X, remaingingBounds.Height);
+                            RectangleF leftShorterBounds = new RectangleF(remainingBounds.X, remainingBounds.Y, ltWidget.IntersectingBounds[i].X - remainingBounds.X, remainingBounds.Height);
                             characterBounds.Add(leftShorterBounds);
                             //Calculates the remaining bounds to fill background color.
-                            remaingingBounds = new RectangleF(ltWidget.IntersectingBounds[i].Right, remaingingBounds.Y, remaingingBounds.Right - ltWidget.IntersectingBounds[i].Right, remaingingBounds.Height);
+                            remainingBounds = new RectangleF(ltWidget.IntersectingBounds[i].Right, remainingBounds.Y, remainingBounds.Right - ltWidget.IntersectingBounds[i].Right, remainingBounds.Height);
                         }
-                        else if (remaingingBounds.X < intersectionBounds.Right)
+                        else if (remainingBounds.X < intersectionBounds.Right)
                         {
                             //Calculates the remaining bounds to fill background color.
-                            remaingingBounds = new RectangleF(intersectionBounds.Right, remaingingBounds.Y, remaingingBounds.Right - intersectionBounds.Right, remaingingBounds.Height);
+                            remainingBounds = new RectangleF(intersectionBounds.Right, remainingBounds.Y, remainingBounds.Right - intersectionBounds.Right, remainingBounds.Height);
                         }
                     }
                 }
-                characterBounds.Add(remaingingBounds);
+                characterBounds.Add(remainingBounds);
                 intersectingBoundsCollection.Clear();
             }
             return characterBounds;
@@ -383,20 +383,20 @@ namespace Syncfusion.DocToPdfConverter.Rendering
         /// Count &gt; 0. If the line's text fits entirely in one gap, that gap becomes the only
         /// fill and the flag is cleared so no further splitting is done.
         /// </summary>
-        private RectangleF FindFillColorBounds(ref bool isNeedToFindFillColorRenderingBounds, RectangleF childItemBounds, List<RectangleF> intersectingBoundsCollection, RectangleF remaingingBounds)
+        private RectangleF FindFillColorBounds(ref bool isNeedToFindFillColorRenderingBounds, RectangleF childItemBounds, List<RectangleF> intersectingBoundsCollection, RectangleF remainingBounds)
         {
             // The text ends before the first floating item, so the fill runs from the line start
             // to that item.
             if (childItemBounds.X < intersectingBoundsCollection[0].X && childItemBounds.Right < intersectingBoundsCollection[0].X)
             {
-                remaingingBounds = new RectangleF(remaingingBounds.X, remaingingBounds.Y, intersectingBoundsCollection[0].X - remaingingBounds.X, remaingingBounds.Height);
+                remainingBounds = new RectangleF(remainingBounds.X, remainingBounds.Y, intersectingBoundsCollection[0].X - remainingBounds.X, remainingBounds.Height);
                 isNeedToFindFillColorRenderingBounds = false;
             }
             else if (childItemBounds.X > intersectingBoundsCollection[intersectingBoundsCollection.Count - 1].Right)
             {
                 RectangleF intersectionBounds = intersectingBoundsCollection[intersectingBoundsCollection.Count - 1];
-                remaingingBounds = new RectangleF(intersectionBounds.Right, remaingingBounds.Y, remaingingBounds.Right
-                    - intersectingBoundsCollection[intersectingBoundsCollection.Count - 1].Right, remaingingBounds.Height);
+                remainingBounds = new RectangleF(intersectionBounds.Right, remainingBounds.Y, remainingBounds.Right
+                    - intersectingBoundsCollection[intersectingBoundsCollection.Count - 1].Right, remainingBounds.Height);
                 isNeedToFindFillColorRenderingBounds = false;
             }
             else
@@ -405,18 +405,18 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 // gap between them is the fill.
                 for (int i = 0; i + 1 < intersectingBoundsCollection.Count; i++)
                 {
-                    RectangleF intersectionBoundsCollection1 = intersectingBoundsCollection[i];
-                    RectangleF intersectionBoundsCollection2 = intersectingBoundsCollection[i + 1];
-                    if (childItemBounds.X > intersectionBoundsCollection1.Right && childItemBounds.Right < intersectionBoundsCollection2.X)
+                    RectangleF previousItemBounds = intersectingBoundsCollection[i];
+                    RectangleF nextItemBounds = intersectingBoundsCollection[i + 1];
+                    if (childItemBounds.X > previousItemBounds.Right && childItemBounds.Right < nextItemBounds.X)
                     {
-                        remaingingBounds = new RectangleF(intersectionBoundsCollection1.Right, remaingingBounds.Y, intersectionBoundsCollection2.X - intersectionBoundsCollection1.Right, remaingingBounds.Height);
+                        remainingBounds = new RectangleF(previousItemBounds.Right, remainingBounds.Y, nextItemBounds.X - previousItemBounds.Right, remainingBounds.Height);
                         isNeedToFindFillColorRenderingBounds = false;
                         break;
                     }
                 }
             }
 
-            return remaingingBounds;
+            return remainingBounds;
         }
 
         internal RectangleF GetInnerItemsRenderingBounds(LayoutedWidget ltWidget)

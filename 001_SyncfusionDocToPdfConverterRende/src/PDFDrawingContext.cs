@@ -329,7 +329,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             if (paraFormat.TextureStyle != TextureStyle.TextureNone || !paraFormat.BackColor.IsEmpty)
             {
                 //Skip the back color if the lines intersect with floating items
-                if (!IsLinesInteresectWithFloatingItems(ltWidget, true))
+                if (!IsLinesIntersectWithFloatingItems(ltWidget, true))
                 {
                     RectangleF r = GetBoundsToDrawParagraphBackGroundColor(paragraph, ltWidget, isHidden, false);
 
@@ -580,17 +580,17 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     }
                 }
             }
-            Entity owner2 = paragraph.Owner;
+            Entity ownerEntity = paragraph.Owner;
             WSection section = null;
-            if (owner2 is WSection == false)
+            if (ownerEntity is WSection == false)
             {
                 // Walks up to the nearest section, cell, text box or footnote. If none is found,
-                // owner2 ends as null and the bounds are returned unchanged.
-                while (owner2 != null)
+                // ownerEntity ends as null and the bounds are returned unchanged.
+                while (ownerEntity != null)
                 {
-                    if (owner2 is WSection || owner2 is WTableCell || owner2 is WTextBox || owner2 is WFootnote)
+                    if (ownerEntity is WSection || ownerEntity is WTableCell || ownerEntity is WTextBox || ownerEntity is WFootnote)
                         break;
-                    owner2 = owner2.Owner;
+                    ownerEntity = ownerEntity.Owner;
                 }
             }
             float firstlineIndent = paraLayoutInfo.FirstLineIndent;
@@ -649,9 +649,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 
                 }
             }
-            if (owner2 is WSection)
+            if (ownerEntity is WSection)
             {
-                section = owner2 as WSection;
+                section = ownerEntity as WSection;
                 float clientWidth = section.PageSetup.ClientWidth;
                 float xpos = section.PageSetup.Margins.Left;
                 // With several columns, the start is the left margin plus the width and spacing of
@@ -686,9 +686,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 else
                     return new RectangleF(xpos + boundsX, bounds.Y, clientWidth - boundsX - rightIndent, boundsHeight);
             }
-            else if (owner2 is WTableCell && paragraph.IsInCell)
+            else if (ownerEntity is WTableCell && paragraph.IsInCell)
             {
-                WTableCell cell = owner2 as WTableCell;
+                WTableCell cell = ownerEntity as WTableCell;
                 CellLayoutInfo cellInfo = cell.m_layoutInfo as CellLayoutInfo;
                 LayoutedWidget ownerCellWidget = GetOwnerCellLayoutedWidget(ltWidget);
                 if (ownerCellWidget != null)
