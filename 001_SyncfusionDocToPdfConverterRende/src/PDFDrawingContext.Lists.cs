@@ -27,8 +27,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
         {
             // Only the first character of the current culture's decimal separator is used, so a
             // multi-character separator is matched by its first character alone.
-            char seperator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator[0];
-            bool isSperatorPresent = false;
+            char separator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator[0];
+            bool isSeparatorPresent = false;
             bool hasNumber = false;
             int value = decimalTabStart;
             bool isPrevTextHasNumber = false; 
@@ -59,23 +59,23 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     }
                     if (hasNumber)
                     {
-                        isSperatorPresent = IsDecimalSeparator(ch,ref decimalSeparator,isPrevTextHasNumber);
+                        isSeparatorPresent = IsDecimalSeparator(ch,ref decimalSeparator,isPrevTextHasNumber);
                     }
                     // This handles a run that has no digit at all, such as a lone "." between two
                     // number runs. In that case the run is tested only for the culture's decimal
                     // separator.
-                    if (!hasNumber && !isSperatorPresent)
+                    if (!hasNumber && !isSeparatorPresent)
                     {
                         if (isTextRange)
-                            isSperatorPresent = (ltWidget.ChildWidgets[i].Widget as WTextRange).Text.Contains(seperator.ToString());
+                            isSeparatorPresent = (ltWidget.ChildWidgets[i].Widget as WTextRange).Text.Contains(separator.ToString());
                         else
-                            isSperatorPresent = (ltWidget.ChildWidgets[i].Widget as SplitStringWidget).SplittedText.Contains(seperator.ToString());
-                        decimalSeparator = (int)seperator;
+                            isSeparatorPresent = (ltWidget.ChildWidgets[i].Widget as SplitStringWidget).SplittedText.Contains(separator.ToString());
+                        decimalSeparator = (int)separator;
                     }
                     // Runs that come before the separator are measured and added to leftWidth, so
                     // the caller gets the width of the text to the left of the decimal point. For
                     // example, runs of 12pt and 8pt followed by a ".5" run give leftWidth += 20.
-                    if (!isSperatorPresent)
+                    if (!isSeparatorPresent)
                     {
                         SizeF size = isTextRange ? (ltWidget.ChildWidgets[i].Widget as WTextRange).LayoutInfo.Size : MeasureTextRange((ltWidget.ChildWidgets[i].Widget as SplitStringWidget).RealStringWidget as WTextRange, (ltWidget.ChildWidgets[i].Widget as SplitStringWidget).SplittedText);
                         leftWidth = leftWidth + size.Width;

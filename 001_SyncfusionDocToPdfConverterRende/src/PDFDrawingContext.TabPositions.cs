@@ -70,16 +70,16 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                                 // In Word 2013 compatibility mode, a stop beyond the right margin
                                 // is held at the right margin, so right-aligned text never runs
                                 // past it.
-                                float curentTabPos = paragraph != null && paragraph.Document.Settings.CompatibilityMode == CompatibilityMode.Word2013 && prevInfo.m_currTab.Position + prevTabPos > prevInfo.PageMarginRight ? (float)prevInfo.PageMarginRight : prevInfo.m_currTab.Position + prevTabPos;
-                                curentTabPos = curentTabPos - widget.ChildWidgets[startIndex].Bounds.X;
-                                if (currTabPos < curentTabPos)
+                                float tabStopPos = paragraph != null && paragraph.Document.Settings.CompatibilityMode == CompatibilityMode.Word2013 && prevInfo.m_currTab.Position + prevTabPos > prevInfo.PageMarginRight ? (float)prevInfo.PageMarginRight : prevInfo.m_currTab.Position + prevTabPos;
+                                tabStopPos = tabStopPos - widget.ChildWidgets[startIndex].Bounds.X;
+                                if (currTabPos < tabStopPos)
                                 {
                                     // This gap puts the run's right edge on the stop. The tab
                                     // widget takes this width and the run later moves right by it.
                                     // Example: stop 300, left margin 72, run from X 100 to 160.
                                     // The target 272 minus the width 60 gives 212, so the run ends
                                     // at 372.
-                                    diffwidth = curentTabPos - currTabPos;
+                                    diffwidth = tabStopPos - currTabPos;
                                     widget.ChildWidgets[startIndex - 1].Bounds = new RectangleF(widget.ChildWidgets[startIndex - 1].Bounds.X, widget.ChildWidgets[startIndex - 1].Bounds.Y, diffwidth, widget.ChildWidgets[startIndex - 1].Bounds.Height);
                                 }
                                 else
@@ -538,10 +538,10 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 {
                     // Reset per item so a separator found in an earlier item is not reused.
                     decimalSeparator = 0;
-                    char[] charr = ((paragraph.ChildEntities[i] as WTextRange).Text).ToCharArray();
-                    for (int j = 0; j < charr.Length; j++)
+                    char[] chars = ((paragraph.ChildEntities[i] as WTextRange).Text).ToCharArray();
+                    for (int j = 0; j < chars.Length; j++)
                     {
-                        if (char.IsNumber(charr[j]))
+                        if (char.IsNumber(chars[j]))
                         {
                             // The flag is not cleared between items. After the first item holding
                             // a digit, every later item goes through IsDecimalSeparator and
@@ -552,7 +552,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     }
                     if (isLastCharIsNumber)
                     {
-                        isDecimalSeparator = IsDecimalSeparator(charr, ref decimalSeparator, prevIsNumber);
+                        isDecimalSeparator = IsDecimalSeparator(chars, ref decimalSeparator, prevIsNumber);
                     }
 
                     // Before any digit is seen, look for the culture separator in the raw text.

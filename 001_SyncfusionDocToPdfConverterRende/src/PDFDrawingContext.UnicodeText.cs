@@ -392,19 +392,19 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 float prevAscent = GetAscent(font);
                 float curAscent = GetAscent(useFont);
                 float topDiff = 0;
-                float bootomDiff = 0;
+                float bottomDiff = 0;
                 // Mixing happens only when the two fonts differ and the text has at least one such
                 // character; otherwise the whole run goes to DrawUnicodeText.
                 bool isNeedToMixFonts = font.Name != useFont.Name && IsUnicodeText(text);
                 if (isNeedToMixFonts)
                 {
                     // Lines up baselines: topDiff lowers the other runs when the substitute's
-                    // ascent is taller, and bootomDiff raises chineseTxt runs when it is shorter.
+                    // ascent is taller, and bottomDiff raises chineseTxt runs when it is shorter.
                     // At most one of the two is non-zero; ascents of 9 and 11 give a topDiff of 2.
                     if (curAscent > prevAscent)
                         topDiff = curAscent - prevAscent;
                     if (prevAscent > curAscent)
-                        bootomDiff = prevAscent - curAscent;
+                        bottomDiff = prevAscent - curAscent;
                     // Characters are gathered into maximal runs of one kind. A run is drawn, and X
                     // advanced by its measured width, when the first character of the other kind
                     // arrives, so runs stay adjacent. Null means no run is pending, and appending
@@ -418,14 +418,14 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                             {
                                 width = MeasureString(chineseTxt, useFont, format, charFormat, false, true).Width;
                                 if (charFormat != null && charFormat.SmallCaps)
-                                    this.DrawSmallCapString(chineseTxt, charFormat, new RectangleF(new PointF(bounds.X, bounds.Y - bootomDiff), bounds.Size), font, format, textBrush, false);
+                                    this.DrawSmallCapString(chineseTxt, charFormat, new RectangleF(new PointF(bounds.X, bounds.Y - bottomDiff), bounds.Size), font, format, textBrush, false);
                                 else
                                 {
                                     Font charFont = charFormat != null && charFormat.SubSuperScript != SubSuperScript.None ? new Font(useFont.Name, useFont.Size / DEF_SCRIPT_FACTOR, useFont.Style) : useFont;
                                     PdfTrueTypeFont pdfFont = new PdfTrueTypeFont(charFont, true);
                                     PdfSolidBrush pdfBrush = new PdfSolidBrush(GetTextColor(charFormat));
                                     PdfStringFormat pdfFormat = PDFGraphics.ConvertFormat(format);
-                                    this.PDFDrawString(chineseTxt, pdfFont, pdfBrush, bounds.X, bounds.Y - bootomDiff, pdfFormat);
+                                    this.PDFDrawString(chineseTxt, pdfFont, pdfBrush, bounds.X, bounds.Y - bottomDiff, pdfFormat);
                                 }
                                 bounds.X += width;
                                 chineseTxt = null;
@@ -448,14 +448,14 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     if (chineseTxt != null)
                     {
                         if (charFormat != null && charFormat.SmallCaps)
-                            this.DrawSmallCapString(chineseTxt, charFormat, new RectangleF(new PointF(bounds.X, bounds.Y - bootomDiff), bounds.Size), font, format, textBrush, false);
+                            this.DrawSmallCapString(chineseTxt, charFormat, new RectangleF(new PointF(bounds.X, bounds.Y - bottomDiff), bounds.Size), font, format, textBrush, false);
                         else
                         {
                             Font charFont = charFormat != null && charFormat.SubSuperScript != SubSuperScript.None ? new Font(useFont.Name, useFont.Size / DEF_SCRIPT_FACTOR, useFont.Style) : useFont;
                             PdfTrueTypeFont pdfFont = new PdfTrueTypeFont(charFont, true);
                             PdfSolidBrush pdfBrush = new PdfSolidBrush(GetTextColor(charFormat));
                             PdfStringFormat pdfFormat = PDFGraphics.ConvertFormat(format);
-                            this.PDFDrawString(chineseTxt, pdfFont, pdfBrush, bounds.X, bounds.Y - bootomDiff, pdfFormat);
+                            this.PDFDrawString(chineseTxt, pdfFont, pdfBrush, bounds.X, bounds.Y - bottomDiff, pdfFormat);
                         }
                     }
                     else if (unicodeTxt != null)

@@ -246,7 +246,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 
         #endregion
 
-        #region Constuctor
+        #region Constructor
 
         internal PDFDrawingContext()
         {
