@@ -39,10 +39,9 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             RectangleF oldClip = PDFGraphics.ClipBounds;
             // Character 30 is shown as an ordinary hyphen, so it is replaced before the text is
             // split and measured.
-            char val = (char)30;
-            if (text.Contains(val.ToString()))
+            if (text.Contains(NONBREAK_HYPHEN.ToString()))
             {
-                text = text.Replace(val.ToString(), "-");
+                text = text.Replace(NONBREAK_HYPHEN.ToString(), "-");
             }
             float space = 0;
             string[] strTokens =text.Split(' ');

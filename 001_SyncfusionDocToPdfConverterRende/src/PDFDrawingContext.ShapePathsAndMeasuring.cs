@@ -645,8 +645,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             if (text == null || text.Length == 0)
                 return SizeF.Empty;
             //Replace Soft hyphen with Normal hyphen
-            text = text.Replace('\u001E'.ToString(), "-");
-            text = text.Replace('\u00AD'.ToString(), "-");
+            text = text.Replace(NONBREAK_HYPHEN.ToString(), "-");
+            text = text.Replace(SOFT_HYPHEN.ToString(), "-");
             // A copy of the shared StringFormt is used, so nothing done to format while measuring
             // reaches the shared instance.
             if (format == null)
@@ -675,12 +675,12 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                 text = text.ToUpper();
             //Replace Non breaking space with Space which is Arial Narrow bold
             StringBuilder sb = new StringBuilder(text);
-            sb = sb.Replace('\u001E'.ToString(), "-");
+            sb = sb.Replace(NONBREAK_HYPHEN.ToString(), "-");
             // This is an exact style match: bold italic Arial Narrow keeps its non-breaking
             // spaces.
             if (fontName == "Arial Narrow" && font.Style == FontStyle.Bold)
                 sb = sb.Replace(ControlChar.NonBreakingSpaceChar, ControlChar.SpaceChar);
-            sb = sb.Replace('\u00AD'.ToString(), "-");
+            sb = sb.Replace(SOFT_HYPHEN.ToString(), "-");
             text = sb.ToString();
             // Sub/superscript text is measured at font.Size / DEF_SCRIPT_FACTOR. The same reduced
             // font is passed on to small-caps measuring.
@@ -787,8 +787,8 @@ namespace Syncfusion.DocToPdfConverter.Rendering
             if (text == null || text.Length == 0)
                 return SizeF.Empty;
             //Replace Soft hyphen with Normal hyphen
-            text = text.Replace('\u001E'.ToString(), "-");
-            text = text.Replace('\u00AD'.ToString(), "-");
+            text = text.Replace(NONBREAK_HYPHEN.ToString(), "-");
+            text = text.Replace(SOFT_HYPHEN.ToString(), "-");
             // This overload uses the shared StringFormt instance itself, not a copy as the
             // overload above does.
             if (format == null)
