@@ -312,7 +312,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
                     if (shapebounds.Y == y)
                     {
                         y += (float)((currParagraph.OwnerTextBody).Owner as Shape).LineFormat.Weight;
-                        height -= (float)(float)((currParagraph.OwnerTextBody).Owner as Shape).LineFormat.Weight;
+                        height -= (float)((currParagraph.OwnerTextBody).Owner as Shape).LineFormat.Weight;
                     }
                 }
             }

@@ -92,7 +92,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			        Graphics graphics = Graphics.FromImage(image);
 			        widthimage = (int)graphics.MeasureString(textWatermark.Text, font).Width;
 			        heightimage = (int)graphics.MeasureString(textWatermark.Text, font).Height;
-			        image = new Bitmap((Image)image, new Size(widthimage, heightimage));
+			        image = new Bitmap(image, new Size(widthimage, heightimage));
 			        graphics = Graphics.FromImage(image);
 			        graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias;
 			        graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality;
@@ -146,7 +146,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			        Graphics graphics = Graphics.FromImage(image);
 			        widthimage = (int)graphics.MeasureString(textWatermark.Text, font).Width;
 			        heightimage = (int)graphics.MeasureString(textWatermark.Text, font).Height;
-			        image = new Bitmap((Image)image, new Size(widthimage, heightimage));
+			        image = new Bitmap(image, new Size(widthimage, heightimage));
 			        graphics = Graphics.FromImage(image);
 			        graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias;
 			        graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality;
@@ -188,7 +188,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			        Graphics graphics = Graphics.FromImage(image);
 			        widthimage = (int)graphics.MeasureString(textWatermark.Text, font).Width;
 			        heightimage = (int)graphics.MeasureString(textWatermark.Text, font).Height;
-			        image = new Bitmap((Image)image, new Size(widthimage, heightimage));
+			        image = new Bitmap(image, new Size(widthimage, heightimage));
 			        graphics = Graphics.FromImage(image);
 			        graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias;
 			        graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality;
@@ -212,7 +212,7 @@ namespace Syncfusion.DocToPdfConverter.Rendering
 			        Graphics graphics = Graphics.FromImage(image);
 			        widthimage = (int)graphics.MeasureString(textWatermark.Text, font).Width;
 			        heightimage = (int)graphics.MeasureString(textWatermark.Text, font).Height;
-			        image = new Bitmap((Image)image, new Size(widthimage, heightimage));
+			        image = new Bitmap(image, new Size(widthimage, heightimage));
 			        graphics = Graphics.FromImage(image);
 			        graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias;
 			        graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality;
